@@ -134,7 +134,11 @@ Public Class SerialCommunicationSvc
             .DataBits = Integer.Parse(settings("DataBits"))
             .StopBits = Integer.Parse(settings("StopBits"))
             .Handshake = Integer.Parse(settings("Handshake"))
-            .ReceivedBytesThreshold = Integer.Parse(settings("ReceivedBytesThreshold"))
+            Try
+                .ReceivedBytesThreshold = Integer.Parse(settings("ReceivedBytesThreshold"))
+            Catch ex As NotImplementedException
+                ' Mono has no ReceivedBytesThreshold; its port keeps the default of 1.
+            End Try
             .ReadTimeout = Integer.Parse(settings("ReadTimeout"))
         End With
     End Sub

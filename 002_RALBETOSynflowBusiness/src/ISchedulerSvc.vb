@@ -5,6 +5,28 @@ Imports System.Data.SqlClient
 
 Public Interface ISchedulerSvc
 
+    Property ActiveRecipe As Recipe
+    ReadOnly Property CycleNumber As Integer
+    ReadOnly Property DataPath As String
+    ReadOnly Property FirmwareVersions As SchedulerFirmwareVersions
+    ReadOnly Property InCycle As Boolean
+    ReadOnly Property IsConnected As Boolean
+    Default Property JunctionBoxRecipe(index As Integer) As Recipe
+    Default Property JunctionBoxRecipe(name As String) As Recipe
+    ReadOnly Property MaximumDestination As Integer
+    Property Online As Boolean
+    Property ChangeOperationModeWithoutRaiseEvent As SchedulerOperatingMode
+    Property OperatingMode As SchedulerOperatingMode
+    ReadOnly Property Temperatures As SchedulerTemperatures
+    ReadOnly Property Zones As Zone()
+
+    Event Connected As ConnectedEventHandler
+    Event DataAvailable As DataAvailableEventHandler
+    Event Disconnected As DisconnectedEventHandler
+    Event OperatingModeChanged As OperatingModeChangedEventHandler
+    Event ProcessingCompleted As ProcessingCompletedEventHandler
+    Event RecipeUpdated As RecipeUpdatedEventHandler
+
     Sub CancelCalibration()
     Sub ClearErrors()
     Sub CompleteCalibration()
