@@ -2,13 +2,15 @@ Imports System.Threading
 Imports RALBETO.Framework.Communication
 Imports RALBETO.Framework.Core
 Imports RALBETO.Framework.SerialCommunication
+Imports RALBETO.StandIns
 Imports RALBETO.Synflow.Business
 Imports Splat
 
 ''' <summary>
 ''' Registers the services, sets the controller session online for a number of seconds and prints
-''' what it reports. Arguments: "offline" runs the simulator instead of the controller, a number
-''' gives the seconds to run (30 when none).
+''' what it reports. Arguments: "offline" runs the simulator instead of the controller, "standin"
+''' talks to the controller stand-in instead of the serial port, a number gives the seconds to run
+''' (30 when none).
 ''' </summary>
 Module Program
     Private _scheduler As ISchedulerSvc
@@ -18,13 +20,18 @@ Module Program
         BusinessConstants.SystemOfflineMode = args.Contains("offline")
 
         Dim services = Locator.CurrentMutable
+        services.RegisterConstant(New ConsoleLogger() With {.Level = LogLevel.Warn}, GetType(ILogger))
         services.RegisterConstant(New SettingsSvc(IO.Path.Combine(BusinessConstants.SystemApplicationPath, "User", "settings.xml")), GetType(ISettingsSvc))
         services.RegisterConstant(New UsbDetect(), GetType(UsbDetect))
         services.RegisterConstant(New RecipeSvc(), GetType(IRecipeSvc))
         Dim errors As New ErrorSvc()
         services.RegisterConstant(errors, GetType(IErrorSvc))
         services.RegisterConstant(New RecordSvc(), GetType(IRecordSvc))
-        services.RegisterConstant(New SerialCommunicationSvc(), GetType(ICommunicationSvc))
+        If args.Contains("standin") Then
+            services.RegisterConstant(New ControllerStandIn(), GetType(ICommunicationSvc))
+        Else
+            services.RegisterConstant(New SerialCommunicationSvc(), GetType(ICommunicationSvc))
+        End If
         services.RegisterConstant(New MoldMapSvc(), GetType(IMoldMapSvc))
         If BusinessConstants.SystemOfflineMode Then
             _scheduler = New SimulatorSvc()
