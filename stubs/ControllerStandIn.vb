@@ -25,6 +25,8 @@ Public Class ControllerStandIn
 
     ''' <summary>When False the unit stays silent, as a cut cable would.</summary>
     Public Property Answering As Boolean = True
+    ''' <summary>Zones whose last cycle the unit reports incomplete (status bit 6).</summary>
+    Public ReadOnly CycleIncomplete(23) As Boolean
     Public ReadOnly Property Mode As UnitMode = UnitMode.Run
     Public ReadOnly Property CycleCount As Integer
     Public ReadOnly Property ActiveRecipeBytes As Byte() = New Byte(RecipeLength - 1) {}
@@ -203,17 +205,18 @@ Public Class ControllerStandIn
 
     ''' <summary>Status values as the scheduler reads them: 0 inactive, 1 open, 2 close, 3 transition, 4 calibration.</summary>
     Private Function ZoneStatus(zone As Integer) As Byte
-        If Mode = UnitMode.Calibration Then Return 4
-        If GetWord(ActiveRecipeBytes, 190 + zone * 2) = 0 Then Return 0
-        If Mode = UnitMode.Idle OrElse Not Flag(33, zone) Then Return 2
-        Return CByte({2, 1, 3, 2}(_phase))
+        Dim incomplete As Byte = If(CycleIncomplete(zone), &H40, 0)
+        If Mode = UnitMode.Calibration Then Return incomplete Or 4
+        If GetWord(ActiveRecipeBytes, 190 + zone * 2) = 0 Then Return incomplete
+        If Mode = UnitMode.Idle OrElse Not Flag(33, zone) Then Return incomplete Or 2
+        Return incomplete Or CByte({2, 1, 3, 2}(_phase))
     End Function
 
     ''' <summary>
     ''' 16 bytes a step: id (zone, or zone + 24 for B), four points of distance and time word
     ''' (5 ms units, low byte first), a spare byte and the cycle word. The step runs to its recipe
     ''' distance at its recipe speed (% of 16 mm/s), on to the 16 mm stroke at full speed, holds a
-    ''' second, and closes in a second; a held step stays at its recipe distance.
+    ''' second, and closes in a second; a held step stops 2 mm past its recipe distance.
     ''' </summary>
     Private Function MotionRecords() As List(Of Byte)
         Dim records As New List(Of Byte)
@@ -228,7 +231,7 @@ Public Class ControllerStandIn
                 Dim held As Boolean = Flag(36 + offset, zone)
                 Dim t0 As Single = distance / speed
                 Dim t1 As Single = If(held, t0 + 0.5F, t0 + (16 - distance) / 16)
-                Dim top As Single = If(held, distance, 16)
+                Dim top As Single = If(held, distance + 2, 16)
                 records.Add(CByte(zone + If(stepB, 24, 0)))
                 For Each point In {(distance, t0), (top, t1), (top, t1 + 1), (0F, t1 + 2)}
                     records.Add(CByte(point.Item1 * scale))

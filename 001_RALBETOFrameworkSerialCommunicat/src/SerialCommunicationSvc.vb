@@ -101,7 +101,7 @@ Public Class SerialCommunicationSvc
     End Function
 
     Public Sub SaveDefaultConnection() Implements ICommunicationSvc.SaveDefaultConnection
-        Dim settings As NameValueCollection = ConfigurationManager.GetSection("serialPortSettings")
+        Dim settings As NameValueCollection = _settings
         settings.Set("PortName", _port.PortName)
     End Sub
 
@@ -119,11 +119,14 @@ Public Class SerialCommunicationSvc
 
     'Private Properties'
     Private WithEvents _port As SerialPort
+    ' The configured settings, copied once: the section itself is read-only (.NET) or read anew on
+    ' every call (Mono), so a saved default connection lives in this copy.
+    Private Shared ReadOnly _settings As New NameValueCollection(CType(ConfigurationManager.GetSection("serialPortSettings"), NameValueCollection))
 
     'Private Methods'
     Private Sub CreatePort()
         _port = New SerialPort()
-        Dim settings As NameValueCollection = ConfigurationManager.GetSection("serialPortSettings")
+        Dim settings As NameValueCollection = _settings
         With _port
             ' Every key must be present, and the numeric ones must parse as integers, or the
             ' constructor throws. Enum settings are numbers, for example StopBits "1" means
