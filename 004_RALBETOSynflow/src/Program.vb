@@ -20,7 +20,6 @@ Module Program
         BusinessConstants.SystemOfflineMode = args.Contains("offline")
 
         Dim services = Locator.CurrentMutable
-        services.RegisterConstant(New ConsoleLogger() With {.Level = LogLevel.Warn}, GetType(ILogger))
         services.RegisterConstant(New SettingsSvc(IO.Path.Combine(BusinessConstants.SystemApplicationPath, "User", "settings.xml")), GetType(ISettingsSvc))
         services.RegisterConstant(New UsbDetect(), GetType(UsbDetect))
         services.RegisterConstant(New RecipeSvc(), GetType(IRecipeSvc))
