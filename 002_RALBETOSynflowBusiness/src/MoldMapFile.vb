@@ -98,6 +98,7 @@ Public Class MoldMapFile
             _nozzles.Add(New Nozzle(i))
           Next
         End If
+        RaiseEvent NozzleCountChanged(Me, New EventArgs)
       End If
     End Set
   End Property
@@ -152,7 +153,8 @@ Public Class MoldMapFile
     _imageFile = src._imageFile
     _image = src._image
     _imageSourcedFromFile = src._imageSourcedFromFile
-    _imageInService = _imageInService
+    _imageInService = src._imageInService
+    _usbDetect = src._usbDetect
     For Each n As Nozzle In src._nozzles
       _nozzles.Add(New Nozzle(n))
     Next n
@@ -189,7 +191,8 @@ Public Class MoldMapFile
     Dim fp1 As ImageFileParts = GetImageFileParts(path, moldPath)
     ' A bare file name resolves into moldPath; "a.bmp" with moldPath "C:\Molds" gives SrcPath
     ' "C:\Molds\a.bmp".
-    Dim fp2 As ImageFileParts = GetImageFileParts(_imageFile, moldPath)
+    ' A map with no image file yet has nothing to compare with.
+    Dim fp2 As ImageFileParts = If(_imageFile Is Nothing, New ImageFileParts, GetImageFileParts(_imageFile, moldPath))
 
     ' see if new file is different than current file
     If fp1.SrcPath <> fp2.SrcPath Or Not _imageSourcedFromFile Then
@@ -217,6 +220,7 @@ Public Class MoldMapFile
     ' than the previous one.
     _nozzles.Clear()
     _imageFile = Nothing
+    _imageInService = Nothing
 
     ' get name of mold... (i.e. remove any path info and the .xml extension if any)
     Dim mapName As String = System.IO.Path.GetFileNameWithoutExtension(file)
@@ -293,6 +297,7 @@ Public Class MoldMapFile
     Name = Nothing    ' this will clear image name as well
     _nozzles.Clear()
     _imageFile = Nothing
+    _imageInService = Nothing
 
     ' see if USB loaded
     If Not _usbDetect.CheckUsb() Then
@@ -617,7 +622,7 @@ Public Class MoldMapFile
       Me.Location.Y = 0
       Me.Controllable = True
       Me.Visible = True
-      Me.DisplayID = id
+      Me.DisplayID = id + 1
     End Sub
 
 

@@ -199,13 +199,13 @@ Public Class Recipe
             End If
         End Get
         Set(ByVal value As Boolean)
-            ' Both branches leave step A enabled and not holding; True writes 100% over 15, False
-            ' writes 80% over 2.
+            ' Both branches leave step A enabled and not holding; True writes 100% over the full
+            ' distance (7.5 or 15 by Flag8_16mm), False writes 80% over 2.
             If value Then
                 Zones(index).StepA.Enable = True
                 Zones(index).StepA.Hold = False
                 Zones(index).StepA.FrvPct = 100
-                Zones(index).StepA.Distance = 15
+                Zones(index).StepA.Distance = IIf(Flag8_16mm, 7.5, 15)
             Else
                 Zones(index).StepA.Enable = True
                 Zones(index).StepA.Hold = False

@@ -32,6 +32,14 @@ Public Class MoldMapTests
             Assert.Equal(3, loaded(2).DisplayID)
             Assert.Equal(RALBETO.Framework.Core.UI.MoldMap.StdSize, loaded.GetImage().Size)
 
+            ' A new map takes an image file, and a map loaded into it shows its own image.
+            Call New Bitmap(80, 60).Save(Path.Combine(h.Folder, "small.jpg"), Imaging.ImageFormat.Jpeg)
+            Dim fresh As New MoldMapFile()
+            fresh.SetImageFile("small.jpg", h.Folder)
+            Assert.Equal(New Size(80, 60), fresh.GetImage().Size)
+            Assert.True(fresh.Load("T16", h.Folder))
+            Assert.Equal(RALBETO.Framework.Core.UI.MoldMap.StdSize, fresh.GetImage().Size)
+
             Dim image As New Bitmap(10, 20)
             Dim imageChanges As Integer = 0
             AddHandler loaded.ImageChanged, Sub(sender, e) imageChanges += 1
@@ -48,6 +56,7 @@ Public Class MoldMapTests
             Dim fromStick As New MoldMapFile()
             Assert.True(fromStick.LoadFromUsb("U16"))
             Assert.Equal(23, fromStick.ActiveNozzleCount)
+            Assert.True(New MoldMapFile(fromStick).LoadFromUsb("U16"))
             Assert.False(fromStick.LoadFromUsb("missing"))
         End Using
     End Sub
@@ -81,8 +90,11 @@ Public Class MoldMapTests
         Using h As New Harness()
             Dim map As New MoldMapFile()
             Assert.True(map.Load("DefaultMoldMap", h.Molds.MoldPath))
+            Dim countChanges As Integer = 0
+            AddHandler map.NozzleCountChanged, Sub(sender, e) countChanges += 1
             map.Count = 26
             Assert.Equal(25, map(25).ID)
+            Assert.Equal(26, map(25).DisplayID)
             Assert.Equal(New Point(0, 0), map(25).Location)
             Assert.True(map(25).Visible)
             Assert.Equal(New Point(192, 48), map(1).Location)
@@ -90,6 +102,7 @@ Public Class MoldMapTests
             Assert.Equal(2, map.Count)
             Assert.Equal(New Point(192, 48), map(1).Location)
             map.Count = 0
+            Assert.Equal(3, countChanges)
             Assert.False(map.SaveAs("empty", h.Folder))
         End Using
     End Sub

@@ -190,6 +190,9 @@ Public Class RecipeTests
             recipe.Flag8_16mm = True
             Assert.False(recipe.MonitorA(1))
             Assert.Equal(10, recipe.MaximumDestination)
+            recipe.MonitorA(1) = True
+            Assert.True(recipe.MonitorA(1))
+            Assert.Equal(7.5F, recipe.DistA(1))
         End Using
     End Sub
 End Class
