@@ -3,7 +3,8 @@
 ' temperatures (3), zone status (4), the active recipe (8) and the eight saved recipes (20-27);
 ' writes (function 16) of recipes and of the operating mode (2), each acknowledged with 5 bytes.
 ' Frames end in a 2-byte checksum, the byte sum low byte first. A bad checksum gets function 134.
-' Replies are raised through DataReceived on another thread and drained by Read, as a port's are.
+' Replies are raised through DataReceived on another thread, one at a time, and drained by Read, as
+' a port's are.
 Imports System.Threading
 Imports RALBETO.Framework.Communication
 
@@ -36,6 +37,7 @@ Public Class ControllerStandIn
     Private _isOpen As Boolean
     Private ReadOnly _pending As New List(Of Byte)
     Private ReadOnly _lock As New Object
+    Private ReadOnly _raising As New Object
     Private _phase As Integer
     Private _motionRecords As New List(Of Byte)
 
@@ -114,7 +116,11 @@ Public Class ControllerStandIn
             SyncLock _lock
                 _pending.AddRange(reply)
             End SyncLock
-            ThreadPool.QueueUserWorkItem(Sub() RaiseEvent DataReceived(Me, New EventArgs))
+            ThreadPool.QueueUserWorkItem(Sub()
+                                             SyncLock _raising
+                                                 RaiseEvent DataReceived(Me, New EventArgs)
+                                             End SyncLock
+                                         End Sub)
         End If
         Return buffer.Length
     End Function
@@ -215,12 +221,14 @@ Public Class ControllerStandIn
     ''' <summary>
     ''' 16 bytes a step: id (zone, or zone + 24 for B), four points of distance and time word
     ''' (5 ms units, low byte first), a spare byte and the cycle word. The step runs to its recipe
-    ''' distance at its recipe speed (% of 16 mm/s), on to the 16 mm stroke at full speed, holds a
-    ''' second, and closes in a second; a held step stops 2 mm past its recipe distance.
+    ''' distance at its recipe speed (% of 16 mm/s), on to the stroke (16 mm, 8 mm with Flag8_16mm)
+    ''' at full speed, holds a second, and closes in a second; a held step stops 2 mm past its
+    ''' recipe distance.
     ''' </summary>
     Private Function MotionRecords() As List(Of Byte)
         Dim records As New List(Of Byte)
         Dim scale As Integer = If(ActiveRecipeBytes(141) <> 0, 20, 10)
+        Dim stroke As Single = 160 / scale
         For Each stepB In {False, True}
             For zone As Integer = 0 To 23
                 Dim offset As Integer = If(stepB, 54, 0)
@@ -230,8 +238,8 @@ Public Class ControllerStandIn
                 Dim speed As Single = 16.0F * Math.Max(1, CInt(ActiveRecipeBytes(63 + offset + zone))) / 100
                 Dim held As Boolean = Flag(36 + offset, zone)
                 Dim t0 As Single = distance / speed
-                Dim t1 As Single = If(held, t0 + 0.5F, t0 + (16 - distance) / 16)
-                Dim top As Single = If(held, distance + 2, 16)
+                Dim t1 As Single = If(held, t0 + 0.5F, t0 + (stroke - distance) / 16)
+                Dim top As Single = If(held, distance + 2, stroke)
                 records.Add(CByte(zone + If(stepB, 24, 0)))
                 For Each point In {(distance, t0), (top, t1), (top, t1 + 1), (0F, t1 + 2)}
                     records.Add(CByte(point.Item1 * scale))

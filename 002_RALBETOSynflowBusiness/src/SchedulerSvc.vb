@@ -34,6 +34,10 @@ Public Class SchedulerSvc
    ''' </summary>
    Private _plotDataQueue As New Queue(26)
    ''' <summary>
+   ''' Running average velocity of each motion record id (0-47), kept from frame to frame.
+   ''' </summary>
+   Private _averageVelocity(47) As Single
+   ''' <summary>
    ''' The eight ReadJunctionBoxRecipe members and the eight WriteJunctionBoxRecipe members must
    ''' stay consecutive and in slot order, because Case ranges and "Recipe1 + index" arithmetic
    ''' depend on it.
@@ -933,9 +937,10 @@ Public Class SchedulerSvc
             tempNewVelocity = CSng(tempPosition / tempTiming)
 
             ' Average
-            Dim tempAvgVelocity As Single
-            tempAvgVelocity = tempNewVelocity
+            Dim tempAvgVelocity As Single = Me._averageVelocity(zoneID)
+            If tempAvgVelocity = 0 Then tempAvgVelocity = tempNewVelocity
             tempAvgVelocity = CSng((tempNewVelocity / systemMaxAvg) + (((systemMaxAvg - 1) * tempAvgVelocity) / systemMaxAvg))
+            Me._averageVelocity(zoneID) = tempAvgVelocity
 
 
             Dim tempPercent As Single = CSng(((tempNewVelocity - tempAvgVelocity) * 100) / tempAvgVelocity)
@@ -1098,8 +1103,8 @@ Public Class SchedulerSvc
    End Sub
 
    Private Sub _CancelPlottingTask()
-      Me._plottingThreadCancelEvent.Set()
       If Not Me._plottingThread Is Nothing Then
+         Me._plottingThreadCancelEvent.Set()
          Me._plottingThread.Join(1000)
       End If
       Me._plottingThread = Nothing

@@ -460,6 +460,7 @@ Public Class SimulatorSvc
 
     Private Sub Run()
         Initialize(_simulationRate)
+        _StartStateThreads()
         UpdateOperatingMode(SchedulerOperatingMode.Run, False)
         IsConnected = True
         IsSimulating = True
@@ -808,7 +809,7 @@ Public Class SimulatorSvc
                                     plotDatatemp(cnt) = CInt(Tempo * 10)
                                     cnt += 1
                                     travelTimeInMs = Tempo / Velocity
-                                    travelTimeInMs *= 2000
+                                    travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
                                     Dim tmpi As Integer = travelTimeInMs / 256
                                     Distance = travelTimeInMs - tmpi * 256
@@ -862,7 +863,7 @@ Public Class SimulatorSvc
                                     plotDatatemp(cnt) = CInt(Tempo * 10)
                                     cnt += 1
                                     travelTimeInMs = Tempo / Velocity
-                                    travelTimeInMs *= 2000
+                                    travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
                                     Dim tmpi As Integer = travelTimeInMs / 256
                                     Distance = travelTimeInMs - tmpi * 256
@@ -980,7 +981,7 @@ Public Class SimulatorSvc
                                     plotDatatemp(cnt) = CInt(Tempo * 10)
                                     cnt += 1
                                     travelTimeInMs = Tempo / Velocity
-                                    travelTimeInMs *= 2000
+                                    travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
                                     Dim tmpi As Integer = travelTimeInMs / 256
                                     Distance = travelTimeInMs - tmpi * 256
@@ -1033,7 +1034,7 @@ Public Class SimulatorSvc
                                     plotDatatemp(cnt) = CInt(Tempo * 10)
                                     cnt += 1
                                     travelTimeInMs = Tempo / Velocity
-                                    travelTimeInMs *= 2000
+                                    travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
                                     Dim tmpi As Integer = travelTimeInMs / 256
                                     Distance = travelTimeInMs - tmpi * 256
@@ -1042,7 +1043,7 @@ Public Class SimulatorSvc
                                     cnt += 2
                                     plotDatatemp(cnt) = CInt(Tempo * 10) + Drift
                                     cnt += 1
-                                    travelTimeInMs = Tempo / Velocity * 2000 + travelTimeInMs
+                                    travelTimeInMs = Tempo / Velocity * 200 + travelTimeInMs
                                     If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
                                     tmpi = travelTimeInMs / 256
                                     Distance = travelTimeInMs - tmpi * 256
@@ -1211,6 +1212,9 @@ Public Class SimulatorSvc
             ' up to 400 ms for the state thread.
             _bStateThreadActive = False
             _AbortAutomaticThreads()
+            ' The automatic thread is stopped, as in Idle, so the next state thread pass applies
+            ' myMode again.
+            OldMode = StateMode.Idle
         Catch ex As Exception
             Me.Log.ErrorException("SimulatorSvc::AbortStateThreads: ", ex)
         End Try

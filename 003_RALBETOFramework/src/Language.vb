@@ -5,7 +5,7 @@ Namespace Core
     Public Module Language
         Private ReadOnly _texts As New Dictionary(Of String, String) From {
             {"ErrorFileCleared", "The error file has been cleared."},
-            {"SchedulerArgumentEx", "Recipe slot index must be between 0 and 7, not "},
+            {"SchedulerArgumentEx", "Recipe slot index must be between 0 and 7. "},
             {"UnknownIoCommand", "Unknown I/O command: "},
             {"CycleIncompleteError", "Cycle incomplete"},
             {"VelocityError", "Velocity out of range"},

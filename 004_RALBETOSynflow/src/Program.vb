@@ -52,7 +52,7 @@ Module Program
     End Sub
 
     Private Sub PrintZones()
-        Dim zones = _scheduler.Zones.Select(Function(z, i) String.Format("{0}:{1} {2}", i + 1, z.Status, z.StepA.Velocity))
+        Dim zones = _scheduler.Zones.Select(Function(z, i) String.Format("{0}:{1} {2} ({3} s)", i + 1, z.Status, z.StepA.Velocity, String.Join(" ", Enumerable.Range(0, 4).Select(Function(t) z.StepA.Time(t)))))
         Console.WriteLine("Cycle {0}: {1}", _scheduler.CycleNumber, String.Join(", ", zones))
     End Sub
 End Module

@@ -39,6 +39,17 @@ Public Class SessionTests
             h.Controller.Answering = True
             Harness.WaitUntil(Function() h.Scheduler.IsConnected, 30)
             Assert.Empty(h.Errors.GetErrors())
+
+            ' Going offline while the link is lost, then online again, brings plot data back.
+            disconnected = False
+            h.Controller.Answering = False
+            Harness.WaitUntil(Function() disconnected, 30)
+            h.Scheduler.Online = False
+            h.Controller.Answering = True
+            Dim plots As Integer = 0
+            AddHandler h.Scheduler.DataAvailable, Sub() plots += 1
+            h.GoOnline()
+            Harness.WaitUntil(Function() plots > 0)
         End Using
     End Sub
 
@@ -60,6 +71,30 @@ Public Class SessionTests
             Assert.True(stepA.IsValid())
             ' Only 14 records fit in a reply.
             Assert.Equal(0, h.Scheduler.Zones(20).StepA.CycleNumber)
+
+            ' With Flag8_16mm distances come in twentieths of a millimetre over an 8 mm stroke.
+            Dim disconnected As Boolean = False
+            AddHandler h.Scheduler.Disconnected, Sub(sender, e) disconnected = True
+            Dim recipe As Recipe = h.Scheduler.ActiveRecipe
+            recipe.Flag8_16mm = True
+            recipe.DistA(0) = 5
+            h.Scheduler.ActiveRecipe = recipe
+            Harness.WaitUntil(Function() stepA.Distance(0) = 5.0F)
+            Assert.Equal(8.0F, stepA.Distance(1))
+            Assert.False(disconnected)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SpeedLeavingItsAverageLogsVelocityError()
+        Using h As New Harness()
+            h.GoOnline()
+            Harness.WaitUntil(Function() h.Scheduler.Zones(0).StepA.CycleNumber >= 2)
+            Assert.Empty(h.Errors.GetErrors())
+            Dim slower As Recipe = h.Scheduler.ActiveRecipe
+            slower.FrvPctA(0) = 10
+            h.Scheduler.ActiveRecipe = slower
+            Harness.WaitUntil(Function() h.Errors.GetErrors().Any(Function(e) e.Item1 = "Zone 1A Velocity out of range"))
         End Using
     End Sub
 

@@ -7,11 +7,14 @@ Public Class SimulatorTests
     Private Shared ReadOnly SequencerFile As String = Path.Combine(BusinessConstants.SystemApplicationPath, "simulation", "SimulationSequencer.xml")
     Private Shared ReadOnly ShippedSequence As Byte() = File.ReadAllBytes(SequencerFile)
 
-    ''' <summary>Every zone opens at 0 s and closes at 0.2 s, so a simulated cycle takes two ticks.</summary>
+    ''' <summary>
+    ''' Every zone opens at 0 s and closes at 0.2 s, so a simulated cycle takes two ticks; zone 3,
+    ''' past the simulated pins, closes step A at 1.5 s, after its plotted moves.
+    ''' </summary>
     Private Shared Sub WriteShortSequence()
         Dim sequencer As New SimulationSequencer.SimulationSequencerFile()
         For i As Integer = 0 To 23
-            sequencer.Sequences.Add(New SimulationSequencer.SimulationSequencerFile.Sequence With {.ZoneID = i, .CloseTime1 = 0.2, .CloseTime2 = 0.2})
+            sequencer.Sequences.Add(New SimulationSequencer.SimulationSequencerFile.Sequence With {.ZoneID = i, .CloseTime1 = If(i = 2, 1.5, 0.2), .CloseTime2 = 0.2})
         Next
         SimulationSequencer._SaveSequencerFile(sequencer)
     End Sub
@@ -43,6 +46,8 @@ Public Class SimulatorTests
                 Assert.Equal(8.0F, stepA.Distance(0))
                 Assert.Equal(16.0F, stepA.Distance(1))
                 Assert.Equal(0.2F, stepA.Time(2), 3)
+                ' 8 mm at 80 % of 16 mm/s takes 0.625 s, the 8 mm left at full speed 0.5 s more.
+                Assert.Equal({0.625, 1.125, 1.5, 2.5}, Enumerable.Range(0, 4).Select(Function(t) Math.Round(h.Scheduler.Zones(2).StepA.Time(t), 3)))
                 Assert.Equal(ZoneStatus.Inactive, h.Scheduler.Zones(5).Status)
                 Assert.Equal({"0", "80"}, CType(h.Scheduler, SimulatorSvc).GetValue(SchedulerOperatingMode.Run).Split(" "c).Take(2))
 
@@ -63,7 +68,7 @@ Public Class SimulatorTests
     End Sub
 
     <Fact>
-    Public Sub SimulatedCalibrationDrivesEveryZoneThenSimulationResumes()
+    Public Sub SimulatedCalibrationDrivesEveryZoneThenSimulationResumesAlsoAfterGoingOffline()
         WriteShortSequence()
         Try
             Using h As New Harness(offline:=True)
@@ -74,6 +79,13 @@ Public Class SimulatorTests
                 h.Scheduler.CompleteCalibration()
                 Harness.WaitUntil(Function() h.Scheduler.Zones(23).Status = ZoneStatus.Inactive)
                 Assert.Equal("Simulation", h.Scheduler.ActiveRecipe.Name)
+
+                h.Scheduler.Online = False
+                Threading.Thread.Sleep(1000)
+                Dim plots As Integer = 0
+                AddHandler h.Scheduler.DataAvailable, Sub() plots += 1
+                h.Scheduler.Online = True
+                Harness.WaitUntil(Function() plots > 0, 30)
             End Using
         Finally
             RestoreSequence()
