@@ -407,7 +407,7 @@ Public Class SchedulerSvc
                                                                   IoCommands.ReadActiveRecipe}
 
    Private _pollThread As New Thread(AddressOf RunTask)
-   Private _pollThreadCancelEvent As New AutoResetEvent(False)
+   Private _pollThreadCancelEvent As New ManualResetEvent(False)
    Private _pollThreadTickEvent = New AutoResetEvent(False)
    Private WithEvents _pollThreadTickTimer As New Timers.Timer() With {
           .AutoReset = True,
@@ -418,6 +418,7 @@ Public Class SchedulerSvc
       ' Initialize must set a positive rate before Online becomes True, because Timers.Timer
       ' rejects an Interval of zero or less.
       Me._pollThreadTickTimer.Interval = Me._rate
+      Me._pollThreadCancelEvent.Reset()
       Me._pollThread = New Thread(AddressOf Me.RunTask)
       Me._pollThread.Start()
    End Sub
@@ -693,8 +694,8 @@ Public Class SchedulerSvc
          End If
 
          ' Each try waits up to 3 s, so with three tries a silent unit costs about 9 s before the
-         ' connection is dropped.
-         If (Me.responseEvent.WaitOne(3000)) AndAlso Not Me.responseNak Then
+         ' connection is dropped; going offline ends the wait at once.
+         If WaitHandle.WaitAny({Me.responseEvent, Me._pollThreadCancelEvent}, 3000) = 0 AndAlso Not Me.responseNak Then
             Return True
          End If
       Next

@@ -40,7 +40,8 @@ Public Class SessionTests
             Harness.WaitUntil(Function() h.Scheduler.IsConnected, 30)
             Assert.Empty(h.Errors.GetErrors())
 
-            ' Going offline while the link is lost, then online again, brings plot data back.
+            ' Going offline while the link is lost, then online again, brings plot data back
+            ' cycle after cycle.
             disconnected = False
             h.Controller.Answering = False
             Harness.WaitUntil(Function() disconnected, 30)
@@ -49,7 +50,7 @@ Public Class SessionTests
             Dim plots As Integer = 0
             AddHandler h.Scheduler.DataAvailable, Sub() plots += 1
             h.GoOnline()
-            Harness.WaitUntil(Function() plots > 0)
+            Harness.WaitUntil(Function() plots > 4)
         End Using
     End Sub
 
