@@ -64,10 +64,10 @@ Public Class SimulatorSvc
     Private Still_in_move As Boolean = True
     Private myMode As StateMode = StateMode.Idle
     ''' <summary>
-    ''' Starts different from myMode, so the first _StateThread pass always applies the initial
-    ''' Idle mode.
+    ''' Starts Idle, as no automatic thread runs yet, so the first _StateThread pass that sees
+    ''' Auto starts it, even when Online was set before that pass.
     ''' </summary>
-    Private OldMode As StateMode = StateMode.Auto
+    Private OldMode As StateMode = StateMode.Idle
     Private WithEvents EndCycleTimer As System.Timers.Timer = New System.Timers.Timer
     Private NeedtoEndcycle As Boolean = False
     Private speed As Single = 0
