@@ -213,6 +213,9 @@ Public Class SessionTests
             h.Scheduler.ResetCycleNumber()
             Assert.Equal(0, h.Scheduler.CycleNumber)
             Harness.WaitUntil(Function() h.Controller.CycleCount <= 1)
+            ' Offline, so that no status read sets InCycle again.
+            Harness.WaitUntil(Function() h.Scheduler.InCycle)
+            h.Scheduler.Online = False
             h.Scheduler.ResetCycle()
             Assert.False(h.Scheduler.InCycle)
         End Using
