@@ -424,7 +424,6 @@ Public Class SchedulerSvc
    End Sub
 
    Private Sub StopPollThread()
-      Me._CancelPlottingTask()
       Me._pollThreadTickTimer.Stop()
       Me._pollThreadCancelEvent.Set()
 
@@ -434,6 +433,8 @@ Public Class SchedulerSvc
       End If
 
       Me._pollThread = Nothing
+      ' Cancelled after the poll thread, which may start a plotting thread as its pass ends.
+      Me._CancelPlottingTask()
    End Sub
 
    Private Sub SetInitializationQueue()
