@@ -81,6 +81,7 @@ Public Class SerialCommunicationSvc
         ' SerialPort refuses a new PortName while open, so close first when switching.
         ' ConnectionChanged is raised only when the name actually differs.
         If _port.PortName <> connection Then
+            If _port.IsOpen Then _port.Close()
             _port.PortName = connection
             RaiseEvent ConnectionChanged(Me, New EventArgs)
         End If
@@ -103,6 +104,16 @@ Public Class SerialCommunicationSvc
     Public Sub SaveDefaultConnection() Implements ICommunicationSvc.SaveDefaultConnection
         Dim settings As NameValueCollection = _settings
         settings.Set("PortName", _port.PortName)
+        ' The choice is also written to the configuration file, so the next start opens it. A
+        ' file that cannot be written leaves the choice for this run only.
+        Try
+            Dim configFile As String = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
+            Dim config As XDocument = XDocument.Load(configFile)
+            config.Root.<serialPortSettings>.<add>.First(Function(a) a.@key = "PortName").@value = _port.PortName
+            config.Save(configFile)
+        Catch ex As Exception
+            Me.Log().Info($"SerialCommincationSvc.SaveDefaultConnection could not write {_port.PortName}, {ex.Message}")
+        End Try
     End Sub
 
     Public Function Write(buffer() As Byte) As Integer Implements ICommunicationSvc.Write
@@ -120,7 +131,7 @@ Public Class SerialCommunicationSvc
     'Private Properties'
     Private WithEvents _port As SerialPort
     ' The configured settings, copied once: the section itself is read-only (.NET) or read anew on
-    ' every call (Mono), so a saved default connection lives in this copy.
+    ' every call (Mono), so a saved default connection is kept in this copy as well as in the file.
     Private Shared ReadOnly _settings As New NameValueCollection(CType(ConfigurationManager.GetSection("serialPortSettings"), NameValueCollection))
 
     'Private Methods'

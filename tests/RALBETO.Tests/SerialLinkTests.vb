@@ -28,6 +28,7 @@ Public Class SerialLinkTests
         Try
             link.Open("/dev/ttyChosen")
             link.SaveDefaultConnection()
+            Assert.Contains("""/dev/ttyChosen""", File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile))
             link.Close()
             Assert.Equal("/dev/ttyChosen", link.Connection)
             Assert.Equal("/dev/ttyChosen", New SerialCommunicationSvc().Connection)
