@@ -177,8 +177,8 @@ Public Class MoldMapFile
 
   ' Set image
   Public Sub SetImage(ByVal image As Drawing.Image)
-    ' Switches the source to the in-memory image. _imageFile is kept, and SaveImage uses its base
-    ' name for the .bmp.
+    ' Switches the source to the in-memory image. _imageFile is kept; SaveAs writes the image as
+    ' a .bmp named after the map.
     _image = image
     _imageSourcedFromFile = False
     _imageInService = Nothing
@@ -220,6 +220,8 @@ Public Class MoldMapFile
     ' than the previous one.
     _nozzles.Clear()
     _imageFile = Nothing
+    _image = Nothing
+    _imageSourcedFromFile = False
     _imageInService = Nothing
 
     ' get name of mold... (i.e. remove any path info and the .xml extension if any)
@@ -297,6 +299,8 @@ Public Class MoldMapFile
     Name = Nothing    ' this will clear image name as well
     _nozzles.Clear()
     _imageFile = Nothing
+    _image = Nothing
+    _imageSourcedFromFile = False
     _imageInService = Nothing
 
     ' see if USB loaded
@@ -397,7 +401,7 @@ Public Class MoldMapFile
       If _imageSourcedFromFile Then
         ok = SaveImageFile(moldPath)
       Else
-        ok = SaveImage(moldPath)
+        ok = SaveImage(name, moldPath)
       End If
       If Not ok Then
         Return False
@@ -439,7 +443,7 @@ Public Class MoldMapFile
 
   ' This saves image a to file and sets name of image object.. (to relative location in mold folder)
   ' Immidately after successfully save... internal name of image object is adjusted to new location/path
-  Private Function SaveImage(ByVal moldPath As String) As Boolean
+  Private Function SaveImage(ByVal name As String, ByVal moldPath As String) As Boolean
 
     ' if no existing image was gives.. create a default one
     If _image Is Nothing Then
@@ -447,13 +451,11 @@ Public Class MoldMapFile
       SetToDefaultImage()
     End If
 
-    ' if no file name defined,, generate one baed on mold name
-    If _imageFile Is Nothing Then
-      _imageFile = Name
-    End If
+    ' the image file is named after the map it is saved with
+    _imageFile = Path.GetFileName(name)
 
     ' make sure we have a valid image filename
-    _imageFile = System.IO.Path.Combine(moldPath, Path.GetFileNameWithoutExtension(_imageFile) & ".bmp")
+    _imageFile = System.IO.Path.Combine(moldPath, _imageFile & ".bmp")
 
     Try
       ' store image to file

@@ -110,9 +110,8 @@ Public Class MoldMapSvc
     ''' <returns></returns>
     ReadOnly Property AvailableMaps As String() Implements IMoldMapSvc.AvailableMaps
         Get
-            ' The pattern also matches names like "a.xml.bak". Only the last extension is
-            ' stripped, so that file is listed as "a.xml".
-            Dim path As String() = IO.Directory.GetFiles(MoldPath, "*.xml*")
+            ' Only maps are listed: a name like "a.xml.bak" does not match.
+            Dim path As String() = IO.Directory.GetFiles(MoldPath, "*.xml")
             Dim fileNames = New List(Of String)()
             Array.Sort(path)
             For Each file In path
@@ -137,7 +136,7 @@ Public Class MoldMapSvc
             If Not IO.Directory.Exists(MoldUsbPath) Then
                 Return Nothing
             End If
-            Dim path As String() = IO.Directory.GetFiles(MoldUsbPath, "*.xml*")
+            Dim path As String() = IO.Directory.GetFiles(MoldUsbPath, "*.xml")
             Dim fileNames As New List(Of String)()
             Array.Sort(path)
             For Each file In path
@@ -345,9 +344,9 @@ Public Class MoldMapSvc
         Dim newPath = IO.Path.Combine(MoldPath, newName & ".xml")
         Try
             FileHelpers.RemoveReadOnly(oldPath, newPath)
-            If IO.File.Exists(newPath) Then
+            If IO.File.Exists(newPath) AndAlso Not String.Equals(oldPath, newPath, StringComparison.OrdinalIgnoreCase) Then
                 ' File.Move throws if the target exists, so an existing file with the new name is
-                ' replaced.
+                ' replaced. A new name that differs only in letter case is the layout's own file.
                 IO.File.Delete(newPath)
             End If
             IO.File.Move(oldPath, newPath)
@@ -373,7 +372,7 @@ Public Class MoldMapSvc
         Dim newPath = IO.Path.Combine(MoldUsbPath, newName & ".xml")
         Try
             FileHelpers.RemoveReadOnly(oldPath, newPath)
-            If IO.File.Exists(newPath) Then
+            If IO.File.Exists(newPath) AndAlso Not String.Equals(oldPath, newPath, StringComparison.OrdinalIgnoreCase) Then
                 IO.File.Delete(newPath)
             End If
             IO.File.Move(oldPath, newPath)

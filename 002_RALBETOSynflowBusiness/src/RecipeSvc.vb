@@ -257,7 +257,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         Try
             'Make sure we have a USB drive still connected
             If Not _usbDetect.CheckUsb Then Return
-            Dim targetDirectory As String = Path.Combine(_usbDetect.DriveLetter, "Recipes")
+            Dim targetDirectory As String = Path.Combine(_usbDetect.DriveLetter, "Recipes", directoryToRenameFrom)
             _UpdateRecipeOnMedia(recipeName, newName, targetDirectory, deleteOriginal)
         Catch ex As Exception
             Me.Log().ErrorException("Failed updating recipe name on USB!", ex)
@@ -279,9 +279,9 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
             Dim mediaRecipe As Recipe = CType(GetRecipe(recipeName + ".xml", recipesPath), Recipe)
             mediaRecipe.Name = newName
             ' The new file is saved before the original is deleted, so a failed save leaves the
-            ' original in place.
+            ' original in place. A new name that differs only in letter case is the same file.
             SaveRecipe(mediaRecipe, newName, recipesPath)
-            If deleteOriginal Then File.Delete(filePath)
+            If deleteOriginal AndAlso Not String.Equals(recipeName, newName, StringComparison.OrdinalIgnoreCase) Then File.Delete(filePath)
         End If
     End Sub
 
@@ -293,8 +293,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         Catch ex As Exception
             Dim message As String = String.Format("Failed getting user setting '{0}'", settingName)
             Me.Log().ErrorException(message, ex)
-            ' On failure, the log message itself is returned in place of the setting's value.
-            Return message
+            Return Nothing
         End Try
     End Function
 
@@ -413,7 +412,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         Try
             'Make sure we have a USB drive still connected
             If Not _usbDetect.CheckUsb Then Return
-            Dim targetDirectory As String = Path.Combine(_usbDetect.DriveLetter, "Recipes")
+            Dim targetDirectory As String = Path.Combine(_usbDetect.DriveLetter, "Recipes", directoryToDeleteFrom)
             _DeleteRecipeOnMedia(recipeName, targetDirectory)
         Catch ex As Exception
             Me.Log().ErrorException("Failed deleting recipe from USB!", ex)
@@ -454,8 +453,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
 
     ReadOnly Property RecipeNameMaximumLength As Integer Implements IRecipeSvc.RecipeNameMaximumLength
         Get
-            ' The setting is converted on every read, so a failed setting lookup surfaces here as
-            ' a conversion error.
+            ' The setting is converted on every read; a failed setting lookup gives 0.
             Return CInt(Me.GetUserSetting("RecipeNameMaxLength"))
         End Get
     End Property

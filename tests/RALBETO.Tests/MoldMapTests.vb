@@ -21,8 +21,8 @@ Public Class MoldMapTests
             Assert.Equal(23, map.ActiveNozzleCount)
 
             Assert.True(map.SaveAs("T16", h.Folder))
-            ' The image takes the map's own name, not the name saved as.
-            Assert.True(File.Exists(Path.Combine(h.Folder, "DefaultMoldMap.bmp")))
+            ' The drawn image takes the name saved as.
+            Assert.True(File.Exists(Path.Combine(h.Folder, "T16.bmp")))
             Dim loaded As New MoldMapFile()
             Assert.True(loaded.Load("T16", h.Folder))
             Assert.Equal("T16", loaded.Name)
@@ -39,6 +39,11 @@ Public Class MoldMapTests
             Assert.Equal(New Size(80, 60), fresh.GetImage().Size)
             Assert.True(fresh.Load("T16", h.Folder))
             Assert.Equal(RALBETO.Framework.Core.UI.MoldMap.StdSize, fresh.GetImage().Size)
+            ' A drawn image goes too when the map loaded has no image file.
+            WriteMap(Path.Combine(h.Folder, "noimage.xml"), "<moldmap image=""none.bmp""><nozzle x=""1"" y=""2"" /></moldmap>")
+            fresh.SetImage(New Bitmap(10, 20))
+            Assert.True(fresh.Load("noimage", h.Folder))
+            Assert.Equal(RALBETO.Framework.Core.UI.MoldMap.StdSize, fresh.GetImage().Size)
 
             Dim image As New Bitmap(10, 20)
             Dim imageChanges As Integer = 0
@@ -46,7 +51,7 @@ Public Class MoldMapTests
             loaded.SetImage(image)
             Assert.Same(image, loaded.GetImage())
             Assert.Throws(Of FileNotFoundException)(Sub() loaded.SetImageFile("missing.jpg", h.Folder))
-            loaded.SetImageFile(Path.Combine(h.Folder, "DefaultMoldMap.bmp"), h.Folder)
+            loaded.SetImageFile(Path.Combine(h.Folder, "T16.bmp"), h.Folder)
             Assert.Equal(2, imageChanges)
             Assert.True(loaded.Save(h.Folder))
             Assert.False(New MoldMapFile().Save(h.Folder))
@@ -57,6 +62,10 @@ Public Class MoldMapTests
             Assert.True(fromStick.LoadFromUsb("U16"))
             Assert.Equal(23, fromStick.ActiveNozzleCount)
             Assert.True(New MoldMapFile(fromStick).LoadFromUsb("U16"))
+            File.Copy(Path.Combine(h.Folder, "noimage.xml"), Path.Combine(h.UsbRoot, "Molds", "noimage.xml"))
+            fromStick.SetImage(New Bitmap(10, 20))
+            Assert.True(fromStick.LoadFromUsb("noimage"))
+            Assert.Equal(RALBETO.Framework.Core.UI.MoldMap.StdSize, fromStick.GetImage().Size)
             Assert.False(fromStick.LoadFromUsb("missing"))
         End Using
     End Sub
@@ -139,7 +148,7 @@ Public Class MoldMapTests
                 Assert.Equal(3, h.Molds.SerialNumber)
             Finally
                 h.Molds.DeleteMapDisk("T17")
-                File.Delete(Path.Combine(h.Molds.MoldPath, "DefaultMoldMap.bmp"))
+                File.Delete(Path.Combine(h.Molds.MoldPath, "T17.bmp"))
             End Try
         End Using
     End Sub
@@ -157,13 +166,15 @@ Public Class MoldMapTests
                 Assert.Null(h.Molds.LoadMap("NoSuchMap"))
                 Assert.InRange(h.Molds.GetMapDate("T18"), Now.AddMinutes(-1), Now.AddMinutes(1))
                 Assert.True(h.Molds.RenameMapDisk("T18", "T18 renamed"))
+                Assert.True(h.Molds.RenameMapDisk("T18 renamed", "T18 renamed"))
+                Assert.Equal(24, h.Molds.LoadMap("T18 renamed").Count)
                 Assert.False(h.Molds.RenameMapDisk("T18", "T18 again"))
                 Assert.DoesNotContain("T18", h.Molds.AvailableMaps)
                 Assert.True(h.Molds.DeleteMapDisk("T18 renamed"))
                 Assert.DoesNotContain("T18 renamed", h.Molds.AvailableMaps)
                 Assert.True(h.Molds.DeleteMapDisk("T18 renamed"))
             Finally
-                File.Delete(Path.Combine(h.Molds.MoldPath, "DefaultMoldMap.bmp"))
+                File.Delete(Path.Combine(h.Molds.MoldPath, "T18.bmp"))
             End Try
 
             Assert.Null(h.Molds.AvailableMapsFromUsb)
@@ -173,6 +184,7 @@ Public Class MoldMapTests
             Assert.Equal({"T18"}, h.Molds.AvailableMapsFromUsb)
             Assert.Equal(24, h.Molds.LoadMapFromUsb("T18").Count)
             Assert.True(h.Molds.RenameMapUsb("T18", "U18"))
+            Assert.True(h.Molds.RenameMapUsb("U18", "U18"))
             Assert.Equal({"U18"}, h.Molds.AvailableMapsFromUsb)
             File.SetAttributes(Path.Combine(h.UsbRoot, "Molds", "U18.xml"), FileAttributes.ReadOnly)
             Assert.True(h.Molds.DeleteMapUsb("U18"))

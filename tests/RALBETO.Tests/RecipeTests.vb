@@ -95,6 +95,8 @@ Public Class RecipeTests
             h.Recipes.UpdateRecipeNameOnDisk("T12", "T12 renamed")
             Assert.False(File.Exists(Path.Combine(diskPath, "T12.xml")))
             Assert.Equal("T12 renamed", New Recipe("T12 renamed", diskPath).Name)
+            h.Recipes.UpdateRecipeNameOnDisk("T12 renamed", "T12 renamed")
+            Assert.True(File.Exists(Path.Combine(diskPath, "T12 renamed.xml")))
             File.Delete(Path.Combine(diskPath, "T12 renamed.xml"))
 
             Dim usbPath As String = Path.Combine(h.UsbRoot, "Recipes")
@@ -136,7 +138,7 @@ Public Class RecipeTests
         Using h As New Harness()
             Assert.Equal("20", h.Recipes.GetUserSetting("ErrorRange"))
             Assert.Equal(32, h.Recipes.RecipeNameMaximumLength)
-            Assert.Equal("Failed getting user setting 'NoSuchSetting'", h.Recipes.GetUserSetting("NoSuchSetting"))
+            Assert.Null(h.Recipes.GetUserSetting("NoSuchSetting"))
 
             Dim changed As Integer = 0
             AddHandler h.Recipes.SettingsChanged, Sub() changed += 1
