@@ -29,10 +29,10 @@ Public Class SchedulerSvc
 
    Private _receiveBuffer(1024) As Byte
    ''' <summary>
-   ''' Filled by the receive handler and drained by the plotting thread; each item is one zone-data
-   ''' byte array.
+   ''' Filled by the receive handler and drained by the plotting thread, so it is synchronized;
+   ''' each item is one zone-data byte array.
    ''' </summary>
-   Private _plotDataQueue As New Queue(26)
+   Private _plotDataQueue As Queue = Queue.Synchronized(New Queue(26))
    ''' <summary>
    ''' Running average velocity of each motion record id (0-47), kept from frame to frame.
    ''' </summary>
@@ -220,7 +220,9 @@ Public Class SchedulerSvc
          ' Only a changed recipe is stored and queued for writing to its slot.
          If (Me._junctionBoxRecipes(index) Is Nothing) OrElse (Me._junctionBoxRecipes(index) <> newValue) Then
             Me._junctionBoxRecipes(index) = newValue
-            Me.commandQueue.Enqueue(IoCommands.WriteJunctionBoxRecipe1 + index)
+            SyncLock Me.commandQueue
+               Me.commandQueue.Enqueue(IoCommands.WriteJunctionBoxRecipe1 + index)
+            End SyncLock
          End If
       End Set
    End Property
@@ -314,13 +316,17 @@ Public Class SchedulerSvc
       ' Does nothing unless StartCalibration ran. The stop is queued before the recipe write and
       ' cycle reset that setting ActiveRecipe queues, and the mode write comes last.
       If Not Me._calibrationBackup Is Nothing Then
-         Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStop)
+         SyncLock Me.commandQueue
+            Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStop)
+         End SyncLock
          ' _activeRecipe is Nothing during calibration, so this always counts as a change and the
          ' backup is written to the unit.
          Me.ActiveRecipe = Me._calibrationBackup
          ' Set directly, so OperatingModeChanged is not raised.
          Me._operatingMode = SchedulerOperatingMode.Run
-         Me.commandQueue.Enqueue(IoCommands.WriteOperationMode)
+         SyncLock Me.commandQueue
+            Me.commandQueue.Enqueue(IoCommands.WriteOperationMode)
+         End SyncLock
          Me._calibrationBackup = Nothing
       End If
    End Sub
@@ -335,8 +341,10 @@ Public Class SchedulerSvc
       If Not Me._calibrationBackup Is Nothing Then
          ' Reading the recipe back after the stop makes the unit's calibrated values the active
          ' recipe.
-         Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStop)
-         Me.commandQueue.Enqueue(IoCommands.ReadActiveRecipe)
+         SyncLock Me.commandQueue
+            Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStop)
+            Me.commandQueue.Enqueue(IoCommands.ReadActiveRecipe)
+         End SyncLock
          Me._calibrationBackup = Nothing
       End If
    End Sub
@@ -370,12 +378,16 @@ Public Class SchedulerSvc
 
    Public Sub ResetCycleNumber() Implements ISchedulerSvc.ResetCycleNumber
       Me.CycleNumber = 0
-      Me.commandQueue.Enqueue(IoCommands.WriteClearCycleCounts)
+      SyncLock Me.commandQueue
+         Me.commandQueue.Enqueue(IoCommands.WriteClearCycleCounts)
+      End SyncLock
    End Sub
 
    Public Sub ResetCycle() Implements ISchedulerSvc.ResetCycle
       ' Sends the same frame as WriteOperationMode in any non-Idle mode.
-      Me.commandQueue.Enqueue(IoCommands.ResetCycle)
+      SyncLock Me.commandQueue
+         Me.commandQueue.Enqueue(IoCommands.ResetCycle)
+      End SyncLock
       Me.InCycle = False
    End Sub
 
@@ -384,7 +396,9 @@ Public Class SchedulerSvc
       Me._calibrationBackup = Me.ActiveRecipe
       ' Clearing this makes the next ReadActiveRecipe reply count as a change.
       Me._activeRecipe = Nothing
-      Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStart)
+      SyncLock Me.commandQueue
+         Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStart)
+      End SyncLock
    End Sub
 #End Region
 
@@ -446,7 +460,9 @@ Public Class SchedulerSvc
          Me.initializationQueue.Enqueue(command)
       Next
 
-      Me.commandQueue.Clear()
+      SyncLock Me.commandQueue
+         Me.commandQueue.Clear()
+      End SyncLock
       Me.pollQueue.Clear()
       Me.pollCount = 0
    End Sub
@@ -614,7 +630,10 @@ Public Class SchedulerSvc
       Dim commandToSend As Byte()
       Dim sendChecksum As Boolean = False
 
-      Me.commandBeingProcessed = Me.queueBeingProcessed.Dequeue()
+      ' Commands are queued from other threads, so the queue is locked as it is read.
+      SyncLock Me.queueBeingProcessed
+         Me.commandBeingProcessed = Me.queueBeingProcessed.Dequeue()
+      End SyncLock
 
       Select Case Me.commandBeingProcessed
          Case IoCommands.ReadActiveRecipe
@@ -807,7 +826,7 @@ Public Class SchedulerSvc
 
       Me._bytesReceived -= count
 
-      For index As Integer = 0 To Me._bytesReceived
+      For index As Integer = 0 To Me._bytesReceived - 1
          Me._receiveBuffer(index) = Me._receiveBuffer(index + count)
       Next
    End Sub
@@ -833,7 +852,9 @@ Public Class SchedulerSvc
                If Me.ParseZoneStatusResponse(buffer) Then
                   ' Motion data was present, so the statusAck frame is queued ahead of the next
                   ' poll.
-                  Me.commandQueue.Enqueue(IoCommands.ReadZoneStatusPlot)
+                  SyncLock Me.commandQueue
+                     Me.commandQueue.Enqueue(IoCommands.ReadZoneStatusPlot)
+                  End SyncLock
                End If
 
             Case SchedulerCommands.CurrentRecipe
@@ -920,7 +941,7 @@ Public Class SchedulerSvc
       '###############################
       Dim activeVelocityAlarm As Boolean = CBool(Me._settings("VelocityAlarm")) ' Is velocity alarm active?
       Dim rangeError As Integer = CInt(Me._settings("ErrorRange"))              ' Max value percent before alarm is fired
-      Dim numberParam As Integer = IIf(Me._activeRecipe.Flag8_16mm, 20, 10)     ' Maximum number of movement in one cycle
+      Dim numberParam As Integer = IIf(Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.Flag8_16mm, 20, 10)     ' Maximum number of movement in one cycle
       Dim systemMaxAvg As Integer = Me.SystemMaxAvg()
       Dim cycleCount As Integer = 0
       ' Motion records are 16 bytes: a zone id, then four groups of a distance byte and a
@@ -1010,7 +1031,7 @@ Public Class SchedulerSvc
 #Region "Properties used to change other properties"
    Private Function GetJunctionBoxRecipeIndexByName(ByVal name As String) As Integer
       For index As Integer = 0 To 7
-         If Me._junctionBoxRecipes(index).Name = name Then
+         If Me._junctionBoxRecipes(index) IsNot Nothing AndAlso Me._junctionBoxRecipes(index).Name = name Then
             Return index
          End If
       Next
@@ -1071,7 +1092,9 @@ Public Class SchedulerSvc
          Locator.Current.GetService(Of IRecipeSvc).SetUserSetting("NumberOfMoves", recipe.GetNumberOfMove)
 
          If propertyUpdate Then
-            Me.commandQueue.Enqueue(IoCommands.WriteActiveRecipe)
+            SyncLock Me.commandQueue
+               Me.commandQueue.Enqueue(IoCommands.WriteActiveRecipe)
+            End SyncLock
             Me.ResetCycle()
          End If
 
@@ -1086,7 +1109,9 @@ Public Class SchedulerSvc
    Private Sub UpdateOperatingMode(ByVal mode As SchedulerOperatingMode, ByVal generateEvent As Boolean)
       If Me._operatingMode <> mode Then
          Me._operatingMode = mode
-         Me.commandQueue.Enqueue(IoCommands.WriteOperationMode)
+         SyncLock Me.commandQueue
+            Me.commandQueue.Enqueue(IoCommands.WriteOperationMode)
+         End SyncLock
 
          If generateEvent Then
             RaiseEvent OperatingModeChanged(Me, New EventArgs)
@@ -1125,7 +1150,7 @@ Public Class SchedulerSvc
 
                ' Distance bytes are divided by 20 when Flag8_16mm is set, else by 10: a byte of 50
                ' plots as 2.5 or 5.0.
-               Dim divisor As Integer = IIf(Me._activeRecipe.Flag8_16mm, 20, 10)  'If param >=20 then divider is 20 else divider is 10
+               Dim divisor As Integer = IIf(Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.Flag8_16mm, 20, 10)  'If param >=20 then divider is 20 else divider is 10
                Dim allZones As Byte() = CType(Me._plotDataQueue.Dequeue(), Byte())
 
                For index As Integer = 0 To allZones.Length - 1
@@ -1141,10 +1166,10 @@ Public Class SchedulerSvc
 
                   If zoneId < 24 Then
                      zfNum = Me._zones(zoneId).StepA
-                     tempIsHoldingPressure = Me._activeRecipe.HoldA(zoneId)
+                     tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldA(zoneId)
                   ElseIf zoneId <= 48 Then
                      zfNum = Me._zones(zoneId - 24).StepB
-                     tempIsHoldingPressure = Me._activeRecipe.HoldB(zoneId - 24)
+                     tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldB(zoneId - 24)
                   Else
                      Exit For
                   End If
@@ -1206,6 +1231,8 @@ Public Class SchedulerSvc
 
       Catch ex As Exception
          Me.Log().ErrorException(String.Format("SchedulerSvc::_ProcessPlottingData. Zone #{0}", zoneId), ex)
+         ' The next poll pass starts plotting again.
+         Me._plottingThread = Nothing
 
       End Try
    End Sub

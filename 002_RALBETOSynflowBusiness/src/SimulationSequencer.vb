@@ -148,6 +148,8 @@ Public Class SimulationSequencer
     Public Shared Sub _SaveSequencerFile(Of T)(ByVal theObj As T)
         Dim savLocation As String = New FileInfo(Assembly.GetExecutingAssembly().Location).Directory.FullName & "\simulation\SimulationSequencer.xml"
         Dim serializer As XmlSerializer = New XmlSerializer(GetType(T))
+        ' A fresh deployment has no simulation folder yet.
+        Directory.CreateDirectory(Path.GetDirectoryName(savLocation))
         Using writer As StreamWriter = New StreamWriter(savLocation)
             serializer.Serialize(writer, theObj)
         End Using

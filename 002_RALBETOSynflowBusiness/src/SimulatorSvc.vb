@@ -103,9 +103,9 @@ Public Class SimulatorSvc
 
     ''' <summary>
     ''' 26 is only the initial capacity, and the queue grows as needed. The simulation task
-    ''' fills it and the plotting task empties it.
+    ''' fills it and the plotting task empties it, so it is synchronized.
     ''' </summary>
-    Private SystemQueue As New Queue(26)
+    Private SystemQueue As Queue = Queue.Synchronized(New Queue(26))
     Private _calibrationBackup As Recipe = Nothing
     Private Plot_Mode As PlotMode = PlotMode.bothP1plusDelta
     ''' <summary>
@@ -673,6 +673,7 @@ Public Class SimulatorSvc
             _StartPlottingTask()
         Catch ex As Exception
             Me.Log.ErrorException($"SchedulerSvc::_ProcessPlottingData. Zone #{zone}", ex)
+            _plottingTask = Nothing
             _StartPlottingTask()
         End Try
     End Sub
@@ -709,6 +710,7 @@ Public Class SimulatorSvc
             Dim stats As String = String.Empty
             If mode = SchedulerOperatingMode.Idle Then
                 stats = Join(_CurrentPos, " ")
+                Return stats
 
             ElseIf mode = SchedulerOperatingMode.Run Then
                 ' Each record is 16 values: zone id, four steps of (distance, time low, time
@@ -819,8 +821,8 @@ Public Class SimulatorSvc
                                     plotDatatemp(cnt) = 160
                                     cnt += 1
                                     Dim travelTimeToEnd As Double = ((16 - Tempo) / (_settings("max_speed") * 10))
-                                    If travelTimeToEnd > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeToEnd = simseq.closetime1(zoneIdx) / 10 * 2
                                     travelTimeToEnd = travelTimeToEnd * 2000 + travelTimeInMs
+                                    If travelTimeToEnd > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeToEnd = simseq.closetime1(zoneIdx) / 10 * 2
                                     tmpi = travelTimeToEnd / 256
                                     Distance = travelTimeToEnd - tmpi * 256
                                     plotDatatemp(cnt) = Distance
@@ -1263,9 +1265,9 @@ Public Class SimulatorSvc
                 ' Only in Auto mode does this thread arm the end timer.
                 If InCycle And NeedtoEndcycle And myMode = StateMode.Auto Then
                     If Not (_settings Is Nothing) Then
-                        ' Interval is in milliseconds and must be positive. A zero or negative
-                        ' cool_time throws here, and the catch below clears InCycle.
-                        EndCycleTimer.Interval = _settings("cool_time")
+                        ' Interval is in milliseconds and must be positive; cool_time is in seconds. A
+                        ' zero or negative cool_time throws here, and the catch below clears InCycle.
+                        EndCycleTimer.Interval = _settings("cool_time") * 1000
                         If _m_in_buf_start_inj.value = "0" Then
                             EndCycleTimer.Enabled = True
 
@@ -1739,7 +1741,7 @@ Public Class SimulatorSvc
                             _zones(i).StepA.Velocity = _recipeSvc.GetUserSetting("max_speed")
                         End If
                         If simseq.closetime2(i) Then
-                            If recipe.EnableB(i) AndAlso moldMapSvc.ActiveMap(i).Controllable Then
+                            If recipe.EnableB(i) AndAlso i <= moldMapSvc.ActiveMap.Count - 1 AndAlso moldMapSvc.ActiveMap(i).Controllable Then
                                 _zones(i).StepB.Velocity = recipe.FrvPctB(i) * _recipeSvc.GetUserSetting("max_speed") / 100
                             Else
                                 _zones(i).StepB.Velocity = _recipeSvc.GetUserSetting("max_speed")

@@ -10,6 +10,8 @@ Public Class SessionTests
         Using h As New Harness()
             Dim connected As Integer = 0
             AddHandler h.Scheduler.Connected, Sub() connected += 1
+            ' No slot has been read yet.
+            Assert.Null(h.Scheduler("Stand-in"))
             h.GoOnline()
             Assert.Equal(1, connected)
             Assert.Equal(205, h.Scheduler.FirmwareVersions.ControlUnit)
@@ -58,7 +60,11 @@ Public Class SessionTests
     Public Sub PlotDataFillsZonesAndRaisesDataAvailable()
         Using h As New Harness()
             Dim plots As Integer = 0
-            AddHandler h.Scheduler.DataAvailable, Sub() plots += 1
+            AddHandler h.Scheduler.DataAvailable, Sub()
+                                                      plots += 1
+                                                      ' A handler that fails does not end plotting.
+                                                      If plots = 1 Then Throw New InvalidOperationException()
+                                                  End Sub
             h.GoOnline()
             Harness.WaitUntil(Function() plots > 0)
             Dim stepA = h.Scheduler.Zones(0).StepA

@@ -31,7 +31,11 @@ Public Class SimulatorTests
             Using h As New Harness(offline:=True)
                 Dim plots As Integer = 0
                 Dim connected As Integer = 0
-                AddHandler h.Scheduler.DataAvailable, Sub() plots += 1
+                AddHandler h.Scheduler.DataAvailable, Sub()
+                                                          plots += 1
+                                                          ' A handler that fails does not end plotting.
+                                                          If plots = 1 Then Throw New InvalidOperationException()
+                                                      End Sub
                 AddHandler h.Scheduler.Connected, Sub() connected += 1
                 h.Scheduler.Initialize(0)
                 h.Scheduler.Online = True
@@ -46,6 +50,8 @@ Public Class SimulatorTests
                 Assert.Equal(8.0F, stepA.Distance(0))
                 Assert.Equal(16.0F, stepA.Distance(1))
                 Assert.Equal(0.2F, stepA.Time(2), 3)
+                ' The move to full stroke ends by the close time too.
+                Assert.Equal(0.2F, stepA.Time(1), 3)
                 ' 8 mm at 80 % of 16 mm/s takes 0.625 s, the 8 mm left at full speed 0.5 s more.
                 Assert.Equal({0.625, 1.125, 1.5, 2.5}, Enumerable.Range(0, 4).Select(Function(t) Math.Round(h.Scheduler.Zones(2).StepA.Time(t), 3)))
                 Assert.Equal(ZoneStatus.Inactive, h.Scheduler.Zones(5).Status)
@@ -93,10 +99,29 @@ Public Class SimulatorTests
     End Sub
 
     <Fact>
+    Public Sub SecondMovesPastASmallMoldMapRunAtFullSpeed()
+        Dim recipeFile As String = Path.Combine(BusinessConstants.SystemApplicationPath, "Simulation", "JBRecipes", "Active Recipe.xml")
+        Dim shippedRecipe As Byte() = File.ReadAllBytes(recipeFile)
+        Try
+            Using h As New Harness(offline:=True)
+                h.Molds.ActiveMap.Count = 3
+                h.Scheduler.Initialize(0)
+                Dim recipe As Recipe = h.Scheduler.ActiveRecipe
+                recipe.EnableB(5) = True
+                h.Scheduler.ActiveRecipe = recipe
+                h.Scheduler.Online = True
+                Harness.WaitUntil(Function() h.Scheduler.Zones(5).StepB.Velocity = "16.0", 30)
+            End Using
+        Finally
+            File.WriteAllBytes(recipeFile, shippedRecipe)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MissingSequencerFileIsCreatedWithDefaults()
         Try
             Using h As New Harness(settingValues:="NumberOfPinsToSimulate=24")
-                File.Delete(SequencerFile)
+                Directory.Delete(Path.GetDirectoryName(SequencerFile), True)
                 Dim sequencer As New SimulationSequencer()
                 Assert.Equal(1500.0F, sequencer.opentime1(3))
                 Assert.Equal(2000.0F, sequencer.closetime1(3))
