@@ -452,10 +452,7 @@ Public Class MoldMapFile
     End If
 
     ' the image file is named after the map it is saved with
-    _imageFile = Path.GetFileName(name)
-
-    ' make sure we have a valid image filename
-    _imageFile = System.IO.Path.Combine(moldPath, _imageFile & ".bmp")
+    _imageFile = System.IO.Path.Combine(moldPath, Path.GetFileName(name) & ".bmp")
 
     Try
       ' store image to file

@@ -220,9 +220,7 @@ Public Class SchedulerSvc
          ' Only a changed recipe is stored and queued for writing to its slot.
          If (Me._junctionBoxRecipes(index) Is Nothing) OrElse (Me._junctionBoxRecipes(index) <> newValue) Then
             Me._junctionBoxRecipes(index) = newValue
-            SyncLock Me.commandQueue
-               Me.commandQueue.Enqueue(IoCommands.WriteJunctionBoxRecipe1 + index)
-            End SyncLock
+            Me.QueueCommand(IoCommands.WriteJunctionBoxRecipe1 + index)
          End If
       End Set
    End Property
@@ -316,17 +314,13 @@ Public Class SchedulerSvc
       ' Does nothing unless StartCalibration ran. The stop is queued before the recipe write and
       ' cycle reset that setting ActiveRecipe queues, and the mode write comes last.
       If Not Me._calibrationBackup Is Nothing Then
-         SyncLock Me.commandQueue
-            Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStop)
-         End SyncLock
+         Me.QueueCommand(IoCommands.WriteCalibrationStop)
          ' _activeRecipe is Nothing during calibration, so this always counts as a change and the
          ' backup is written to the unit.
          Me.ActiveRecipe = Me._calibrationBackup
          ' Set directly, so OperatingModeChanged is not raised.
          Me._operatingMode = SchedulerOperatingMode.Run
-         SyncLock Me.commandQueue
-            Me.commandQueue.Enqueue(IoCommands.WriteOperationMode)
-         End SyncLock
+         Me.QueueCommand(IoCommands.WriteOperationMode)
          Me._calibrationBackup = Nothing
       End If
    End Sub
@@ -341,10 +335,8 @@ Public Class SchedulerSvc
       If Not Me._calibrationBackup Is Nothing Then
          ' Reading the recipe back after the stop makes the unit's calibrated values the active
          ' recipe.
-         SyncLock Me.commandQueue
-            Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStop)
-            Me.commandQueue.Enqueue(IoCommands.ReadActiveRecipe)
-         End SyncLock
+         Me.QueueCommand(IoCommands.WriteCalibrationStop)
+         Me.QueueCommand(IoCommands.ReadActiveRecipe)
          Me._calibrationBackup = Nothing
       End If
    End Sub
@@ -378,16 +370,12 @@ Public Class SchedulerSvc
 
    Public Sub ResetCycleNumber() Implements ISchedulerSvc.ResetCycleNumber
       Me.CycleNumber = 0
-      SyncLock Me.commandQueue
-         Me.commandQueue.Enqueue(IoCommands.WriteClearCycleCounts)
-      End SyncLock
+      Me.QueueCommand(IoCommands.WriteClearCycleCounts)
    End Sub
 
    Public Sub ResetCycle() Implements ISchedulerSvc.ResetCycle
       ' Sends the same frame as WriteOperationMode in any non-Idle mode.
-      SyncLock Me.commandQueue
-         Me.commandQueue.Enqueue(IoCommands.ResetCycle)
-      End SyncLock
+      Me.QueueCommand(IoCommands.ResetCycle)
       Me.InCycle = False
    End Sub
 
@@ -396,9 +384,7 @@ Public Class SchedulerSvc
       Me._calibrationBackup = Me.ActiveRecipe
       ' Clearing this makes the next ReadActiveRecipe reply count as a change.
       Me._activeRecipe = Nothing
-      SyncLock Me.commandQueue
-         Me.commandQueue.Enqueue(IoCommands.WriteCalibrationStart)
-      End SyncLock
+      Me.QueueCommand(IoCommands.WriteCalibrationStart)
    End Sub
 #End Region
 
@@ -599,6 +585,15 @@ Public Class SchedulerSvc
 #Region "Methods for RunTask"
 
    Private commandQueue As New Queue(Of IoCommands)
+   ''' <summary>
+   ''' Commands are queued from the caller's and the receive threads while the poll thread takes
+   ''' them, so commandQueue is used under its lock.
+   ''' </summary>
+   Private Sub QueueCommand(ByVal command As IoCommands)
+      SyncLock Me.commandQueue
+         Me.commandQueue.Enqueue(command)
+      End SyncLock
+   End Sub
    Private initializationQueue As New Queue(Of IoCommands)
    Private pollQueue As New Queue(Of IoCommands)
    Private pollCount As UInt32 = 0
@@ -630,7 +625,6 @@ Public Class SchedulerSvc
       Dim commandToSend As Byte()
       Dim sendChecksum As Boolean = False
 
-      ' Commands are queued from other threads, so the queue is locked as it is read.
       SyncLock Me.queueBeingProcessed
          Me.commandBeingProcessed = Me.queueBeingProcessed.Dequeue()
       End SyncLock
@@ -852,9 +846,7 @@ Public Class SchedulerSvc
                If Me.ParseZoneStatusResponse(buffer) Then
                   ' Motion data was present, so the statusAck frame is queued ahead of the next
                   ' poll.
-                  SyncLock Me.commandQueue
-                     Me.commandQueue.Enqueue(IoCommands.ReadZoneStatusPlot)
-                  End SyncLock
+                  Me.QueueCommand(IoCommands.ReadZoneStatusPlot)
                End If
 
             Case SchedulerCommands.CurrentRecipe
@@ -1092,9 +1084,7 @@ Public Class SchedulerSvc
          Locator.Current.GetService(Of IRecipeSvc).SetUserSetting("NumberOfMoves", recipe.GetNumberOfMove)
 
          If propertyUpdate Then
-            SyncLock Me.commandQueue
-               Me.commandQueue.Enqueue(IoCommands.WriteActiveRecipe)
-            End SyncLock
+            Me.QueueCommand(IoCommands.WriteActiveRecipe)
             Me.ResetCycle()
          End If
 
@@ -1109,9 +1099,7 @@ Public Class SchedulerSvc
    Private Sub UpdateOperatingMode(ByVal mode As SchedulerOperatingMode, ByVal generateEvent As Boolean)
       If Me._operatingMode <> mode Then
          Me._operatingMode = mode
-         SyncLock Me.commandQueue
-            Me.commandQueue.Enqueue(IoCommands.WriteOperationMode)
-         End SyncLock
+         Me.QueueCommand(IoCommands.WriteOperationMode)
 
          If generateEvent Then
             RaiseEvent OperatingModeChanged(Me, New EventArgs)
