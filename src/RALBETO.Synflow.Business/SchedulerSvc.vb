@@ -114,8 +114,8 @@ Public Class SchedulerSvc
 
       Me.Plot_Mode = Me._recipeSvc.GetUserSetting("PlotMode")
 
-      For num As Integer = 0 To 23
-         Me._zones(num) = New Zone
+      For i As Integer = 0 To 23
+         Me._zones(i) = New Zone
       Next
 
    End Sub
@@ -1149,14 +1149,14 @@ Public Class SchedulerSvc
                      Exit For
                   End If
 
-                  Dim zfNum As Zone.ZoneStep
+                  Dim stepData As Zone.ZoneStep
                   Dim tempIsHoldingPressure As Boolean = False
 
                   If zoneId < 24 Then
-                     zfNum = Me._zones(zoneId).StepA
+                     stepData = Me._zones(zoneId).StepA
                      tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldA(zoneId)
                   ElseIf zoneId <= 48 Then
-                     zfNum = Me._zones(zoneId - 24).StepB
+                     stepData = Me._zones(zoneId - 24).StepB
                      tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldB(zoneId - 24)
                   Else
                      Exit For
@@ -1171,10 +1171,10 @@ Public Class SchedulerSvc
                   End If
 
                   For idx As Integer = 0 To 3
-                     zfNum.Distance(idx) = CSng((CDbl(allZones(index)) / divisor))
+                     stepData.Distance(idx) = CSng((CDbl(allZones(index)) / divisor))
                      index += 1
                      ' The time word becomes word / 1000 * 5: 200 gives 1.0.
-                     zfNum(idx) = CSng((CInt(allZones(index)) + (CInt(allZones(index + 1)) * 256)) / 1000 * 5)
+                     stepData(idx) = CSng((CInt(allZones(index)) + (CInt(allZones(index + 1)) * 256)) / 1000 * 5)
                      index += 2
                   Next
                   '##############################################################
@@ -1189,22 +1189,22 @@ Public Class SchedulerSvc
                      ' distances as read.
                      Select Case Plot_Mode
                         Case PlotMode.P2isP1
-                           zfNum.Distance(1) = zfNum.Distance(0)
-                           zfNum.Distance(2) = zfNum.Distance(0)
+                           stepData.Distance(1) = stepData.Distance(0)
+                           stepData.Distance(2) = stepData.Distance(0)
                            Exit Select
                         Case PlotMode.P1isP2
-                           zfNum.Distance(0) = zfNum.Distance(1)
+                           stepData.Distance(0) = stepData.Distance(1)
                            Exit Select
                         Case PlotMode.bothP1plusDelta
-                           zfNum.Distance(0) = zfNum.Distance(0) + ((zfNum.Distance(1) - zfNum.Distance(0)) / 2)
-                           zfNum.Distance(1) = zfNum.Distance(0)
-                           zfNum.Distance(2) = zfNum.Distance(0)
+                           stepData.Distance(0) = stepData.Distance(0) + ((stepData.Distance(1) - stepData.Distance(0)) / 2)
+                           stepData.Distance(1) = stepData.Distance(0)
+                           stepData.Distance(2) = stepData.Distance(0)
                            Exit Select
                      End Select
                   End If
                   index += 1
 
-                  zfNum.CycleNumber = CInt(allZones(index)) + (CInt(allZones(index + 1)) * 256)
+                  stepData.CycleNumber = CInt(allZones(index)) + (CInt(allZones(index + 1)) * 256)
                   index += 1
                   If BusinessConstants.SaveTrace Then
                      Me._WriteTracesFile(zoneId)
@@ -1225,8 +1225,8 @@ Public Class SchedulerSvc
       End Try
    End Sub
 
-   Private Sub _WriteTracesFile(zoneIds As Object)
-      Me._recordSvc.WriteTracesParallel({CInt(zoneIds)})
+   Private Sub _WriteTracesFile(zoneId As Object)
+      Me._recordSvc.WriteTracesParallel({CInt(zoneId)})
    End Sub
 #End Region
 

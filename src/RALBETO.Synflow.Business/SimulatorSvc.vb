@@ -609,16 +609,16 @@ Public Class SimulatorSvc
                             i = i + 1
                             ' Stops when the packet ends right after a zone id.
                             If i > data.Length - 1 Then Exit For
-                            Dim isHoldB As Boolean = False
+                            Dim isHolding As Boolean = False
                             Dim stepData As Zone.ZoneStep
                             ' Ids below 24 are move A. Higher ids are move B of zone id minus
                             ' 24.
                             If zone < 24 Then
                                 stepData = _zones(zone).StepA
-                                isHoldB = _activeRecipe.HoldA(zone)
+                                isHolding = _activeRecipe.HoldA(zone)
                             ElseIf zone <= 48 Then
                                 stepData = _zones(zone - 24).StepB
-                                isHoldB = _activeRecipe.HoldB(zone - 24)
+                                isHolding = _activeRecipe.HoldB(zone - 24)
                             Else
                                 'INVALID ZONE ID
                                 Exit For
@@ -634,7 +634,7 @@ Public Class SimulatorSvc
                             Next
                             ' Plot mode only reshapes held moves, whose steps 1 and 2 sit at
                             ' the hold position rather than at full stroke.
-                            If isHoldB Then
+                            If isHolding Then
                                 Select Case Plot_Mode
                                     Case PlotMode.noChange
                                     Case PlotMode.P2isP1
@@ -678,9 +678,9 @@ Public Class SimulatorSvc
         End Try
     End Sub
 
-    Private Sub _WriteTracesfile(zoneIds As Integer)
+    Private Sub _WriteTracesfile(zoneId As Integer)
         ' Writing the Traces File 
-        _recordSvc.WriteTracesParallel({zoneIds})
+        _recordSvc.WriteTracesParallel({zoneId})
     End Sub
 
     Private Sub StartPlotting()
@@ -735,7 +735,7 @@ Public Class SimulatorSvc
                                 cnt += 1
                                 plotDatatemp(cnt) = 80
                                 cnt += 1
-                                Dim travelTimeInMs, Distance As Double
+                                Dim travelTimeInMs, lowPart As Double
                                 ' Full-speed time to 8. With max_speed 16 this is 8 / 160 ×
                                 ' 2000 = 100, which _ProcessPlottingData reads back as 100 /
                                 ' 1000 × 5 = 0.5.
@@ -748,29 +748,29 @@ Public Class SimulatorSvc
                                 ' part lies between -128 and 128, not 0 to 255. Only low +
                                 ' high × 256 restores the value. Example: 500 gives high 2
                                 ' (500 / 256 ≈ 1.95) and low -12, and -12 + 2 × 256 = 500.
-                                Dim tmpi As Integer = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                Dim highPart As Integer = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 plotDatatemp(cnt) = 160
                                 cnt += 1
                                 travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000
                                 If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
-                                tmpi = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                highPart = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 'Step2
                                 plotDatatemp(cnt) = 160
                                 cnt += 1
-                                Dim dist As Double = simseq.closetime1(zoneIdx) / 10
-                                dist *= 2
-                                tmpi = dist / 256
-                                Distance = dist - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                Dim closeTime As Double = simseq.closetime1(zoneIdx) / 10
+                                closeTime *= 2
+                                highPart = closeTime / 256
+                                lowPart = closeTime - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 'Step3
                                 plotDatatemp(cnt) = 0
@@ -778,19 +778,19 @@ Public Class SimulatorSvc
                                 ' Step 3 returns the pin to 0 one full-stroke time after the
                                 ' step-2 time. Example: max_speed 16 and closetime1 1500 give
                                 ' 200 + 300 = 500.
-                                travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                tmpi = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                highPart = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 ' Skips the slot the reader ignores between the last step and
                                 ' the cycle number; ReDim left it at 0.
                                 cnt += 3
                                 Dim CN As Integer = _cycleNumber
-                                tmpi = CN / 256
-                                Distance = CN - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                highPart = CN / 256
+                                lowPart = CN - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
 
                             ElseIf _activeRecipe.EnableA(zoneIdx) AndAlso moldMapSvc.ActiveMap.Count > 0 AndAlso zoneIdx <= moldMapSvc.ActiveMap.Count - 1 AndAlso moldMapSvc.ActiveMap(zoneIdx).Controllable Then
@@ -800,58 +800,58 @@ Public Class SimulatorSvc
                                     'Step1
                                     plotDatatemp(cnt) = zoneIdx
                                     cnt += 1
-                                    Dim Tempo As Single = _activeRecipe.DistA(zoneIdx)
-                                    Dim travelTimeInMs, Distance As Double
+                                    Dim distance As Single = _activeRecipe.DistA(zoneIdx)
+                                    Dim travelTimeInMs, lowPart As Double
                                     ' Recipe speed as a percentage of max_speed. With a zero
                                     ' FrvPctA the division below gives infinity for a nonzero
                                     ' distance, and the closetime1 cap then replaces it.
                                     Dim Velocity As Single = _activeRecipe.FrvPctA(zoneIdx) * _settings("max_speed") / 100
                                     ' Distances go out in tenths. DistA 5.5 becomes 55, which
                                     ' reads back as 5.5 with Denominator 10.
-                                    plotDatatemp(cnt) = CInt(Tempo * 10)
+                                    plotDatatemp(cnt) = CInt(distance * 10)
                                     cnt += 1
-                                    travelTimeInMs = Tempo / Velocity
+                                    travelTimeInMs = distance / Velocity
                                     travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
-                                    Dim tmpi As Integer = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim highPart As Integer = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     plotDatatemp(cnt) = 160
                                     cnt += 1
-                                    Dim travelTimeToEnd As Double = ((16 - Tempo) / (_settings("max_speed") * 10))
+                                    Dim travelTimeToEnd As Double = ((16 - distance) / (_settings("max_speed") * 10))
                                     travelTimeToEnd = travelTimeToEnd * 2000 + travelTimeInMs
                                     If travelTimeToEnd > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeToEnd = simseq.closetime1(zoneIdx) / 10 * 2
-                                    tmpi = travelTimeToEnd / 256
-                                    Distance = travelTimeToEnd - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = travelTimeToEnd / 256
+                                    lowPart = travelTimeToEnd - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     'Step2
                                     plotDatatemp(cnt) = 160
                                     cnt += 1
-                                    Dim dist As Double = simseq.closetime1(zoneIdx) / 10
-                                    dist *= 2
-                                    tmpi = dist / 256
-                                    Distance = dist - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim closeTime As Double = simseq.closetime1(zoneIdx) / 10
+                                    closeTime *= 2
+                                    highPart = closeTime / 256
+                                    lowPart = closeTime - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     'Step3
                                     plotDatatemp(cnt) = 0
                                     cnt += 1
-                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                    tmpi = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                    highPart = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 3
                                     Dim CN As Integer = CycleNumber
-                                    tmpi = CN / 256
-                                    Distance = CN - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = CN / 256
+                                    lowPart = CN - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
 
                                 Else
@@ -859,55 +859,55 @@ Public Class SimulatorSvc
                                     'Step1
                                     plotDatatemp(cnt) = zoneIdx
                                     cnt += 1
-                                    Dim Tempo As Single = _activeRecipe.DistA(zoneIdx)
-                                    Dim travelTimeInMs, Distance As Double
+                                    Dim distance As Single = _activeRecipe.DistA(zoneIdx)
+                                    Dim travelTimeInMs, lowPart As Double
                                     Dim Velocity As Single = _activeRecipe.FrvPctA(zoneIdx) * _settings("max_speed") / 100
-                                    plotDatatemp(cnt) = CInt(Tempo * 10)
+                                    plotDatatemp(cnt) = CInt(distance * 10)
                                     cnt += 1
-                                    travelTimeInMs = Tempo / Velocity
+                                    travelTimeInMs = distance / Velocity
                                     travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
-                                    Dim tmpi As Integer = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim highPart As Integer = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     ' While held, the pin stops at its recipe distance plus
                                     ' Drift instead of at 160. With DistA 5 this is 50 + 20 =
                                     ' 70, which reads back as 7.0 with Denominator 10.
-                                    plotDatatemp(cnt) = CInt(Tempo * 10) + Drift
+                                    plotDatatemp(cnt) = CInt(distance * 10) + Drift
                                     cnt += 1
                                     ' The held position lasts until the close time, and both
                                     ' held steps carry that time.
                                     travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
-                                    tmpi = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
-                                    plotDatatemp(cnt) = CInt(Tempo * 10) + Drift
+                                    plotDatatemp(cnt) = CInt(distance * 10) + Drift
                                     cnt += 1
-                                    Dim dist As Double = simseq.closetime1(zoneIdx) / 10
-                                    dist *= 2
-                                    tmpi = dist / 256
-                                    Distance = dist - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim closeTime As Double = simseq.closetime1(zoneIdx) / 10
+                                    closeTime *= 2
+                                    highPart = closeTime / 256
+                                    lowPart = closeTime - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     'Step3
                                     plotDatatemp(cnt) = 0
                                     cnt += 1
-                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                    tmpi = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                    highPart = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 3
                                     Dim CN As Integer = CycleNumber
-                                    tmpi = CN / 256
-                                    Distance = CN - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = CN / 256
+                                    lowPart = CN - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
 
 
@@ -919,47 +919,47 @@ Public Class SimulatorSvc
                                 cnt += 1
                                 plotDatatemp(cnt) = 80
                                 cnt += 1
-                                Dim travelTimeInMs, Distance As Double
+                                Dim travelTimeInMs, lowPart As Double
                                 travelTimeInMs = 8 / (_settings("max_speed") * 10) * 2000
                                 If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
-                                Dim tmpi As Integer = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                Dim highPart As Integer = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 plotDatatemp(cnt) = 160
                                 cnt += 1
                                 travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000
                                 If travelTimeInMs > simseq.closetime1(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime1(zoneIdx) / 10 * 2
-                                tmpi = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                highPart = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 'Step2
                                 plotDatatemp(cnt) = 160
                                 cnt += 1
-                                Dim dist As Double = simseq.closetime1(zoneIdx) / 10
-                                dist *= 2
-                                tmpi = dist / 256
-                                Distance = dist - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                Dim closeTime As Double = simseq.closetime1(zoneIdx) / 10
+                                closeTime *= 2
+                                highPart = closeTime / 256
+                                lowPart = closeTime - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 'Step3
                                 plotDatatemp(cnt) = 0
                                 cnt += 1
-                                travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                tmpi = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                highPart = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 3
                                 Dim CN As Integer = _cycleNumber
-                                tmpi = CN / 256
-                                Distance = CN - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                highPart = CN / 256
+                                lowPart = CN - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                             End If
                         End If
@@ -977,104 +977,104 @@ Public Class SimulatorSvc
                                     'Step1
                                     plotDatatemp(cnt) = zoneIdx + 24
                                     cnt += 1
-                                    Dim Tempo As Single = _activeRecipe.DistB(zoneIdx)
-                                    Dim travelTimeInMs, Distance As Double
+                                    Dim distance As Single = _activeRecipe.DistB(zoneIdx)
+                                    Dim travelTimeInMs, lowPart As Double
                                     Dim Velocity As Single = _activeRecipe.FrvPctB(zoneIdx) * _settings("max_speed") / 100
-                                    plotDatatemp(cnt) = CInt(Tempo * 10)
+                                    plotDatatemp(cnt) = CInt(distance * 10)
                                     cnt += 1
-                                    travelTimeInMs = Tempo / Velocity
+                                    travelTimeInMs = distance / Velocity
                                     travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
-                                    Dim tmpi As Integer = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim highPart As Integer = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     plotDatatemp(cnt) = 160
                                     cnt += 1
-                                    Dim travelTimeToEnd As Double = ((16 - Tempo) / (_settings("max_speed") * 10))
+                                    Dim travelTimeToEnd As Double = ((16 - distance) / (_settings("max_speed") * 10))
                                     travelTimeToEnd = travelTimeToEnd * 2000 + travelTimeInMs
                                     If travelTimeToEnd > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeToEnd = simseq.closetime2(zoneIdx) / 10 * 2
-                                    tmpi = travelTimeToEnd / 256
-                                    Distance = travelTimeToEnd - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = travelTimeToEnd / 256
+                                    lowPart = travelTimeToEnd - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     'Step2
                                     plotDatatemp(cnt) = 160
                                     cnt += 1
-                                    Dim dist As Double = simseq.closetime2(zoneIdx) / 10
-                                    dist *= 2
-                                    tmpi = dist / 256
-                                    Distance = dist - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim closeTime As Double = simseq.closetime2(zoneIdx) / 10
+                                    closeTime *= 2
+                                    highPart = closeTime / 256
+                                    lowPart = closeTime - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     'Step3
                                     plotDatatemp(cnt) = 0
                                     cnt += 1
-                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                    tmpi = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                    highPart = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 3
                                     Dim CN As Integer = _cycleNumber
-                                    tmpi = CN / 256
-                                    Distance = CN - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = CN / 256
+                                    lowPart = CN - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                 Else
                                     'Recipe active first step only if holdB
                                     'Step1
                                     plotDatatemp(cnt) = zoneIdx + 24
                                     cnt += 1
-                                    Dim Tempo As Single = _activeRecipe.DistB(zoneIdx)
-                                    Dim travelTimeInMs, Distance As Double
+                                    Dim distance As Single = _activeRecipe.DistB(zoneIdx)
+                                    Dim travelTimeInMs, lowPart As Double
                                     Dim Velocity As Single = _activeRecipe.FrvPctB(zoneIdx) * _settings("max_speed") / 100
-                                    plotDatatemp(cnt) = CInt(Tempo * 10)
+                                    plotDatatemp(cnt) = CInt(distance * 10)
                                     cnt += 1
-                                    travelTimeInMs = Tempo / Velocity
+                                    travelTimeInMs = distance / Velocity
                                     travelTimeInMs *= 200
                                     If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
-                                    Dim tmpi As Integer = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim highPart As Integer = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
-                                    plotDatatemp(cnt) = CInt(Tempo * 10) + Drift
+                                    plotDatatemp(cnt) = CInt(distance * 10) + Drift
                                     cnt += 1
-                                    travelTimeInMs = Tempo / Velocity * 200 + travelTimeInMs
+                                    travelTimeInMs = distance / Velocity * 200 + travelTimeInMs
                                     If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
-                                    tmpi = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
-                                    plotDatatemp(cnt) = CInt(Tempo * 10) + Drift
+                                    plotDatatemp(cnt) = CInt(distance * 10) + Drift
                                     cnt += 1
-                                    Dim dist As Double = simseq.closetime2(zoneIdx) / 10
-                                    dist *= 2
-                                    tmpi = dist / 256
-                                    Distance = dist - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    Dim closeTime As Double = simseq.closetime2(zoneIdx) / 10
+                                    closeTime *= 2
+                                    highPart = closeTime / 256
+                                    lowPart = closeTime - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
                                     'Step3
                                     plotDatatemp(cnt) = 0
                                     cnt += 1
-                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                    tmpi = travelTimeInMs / 256
-                                    Distance = travelTimeInMs - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                    highPart = travelTimeInMs / 256
+                                    lowPart = travelTimeInMs - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 3
                                     Dim CN As Integer = _cycleNumber
-                                    tmpi = CN / 256
-                                    Distance = CN - tmpi * 256
-                                    plotDatatemp(cnt) = Distance
-                                    plotDatatemp(cnt + 1) = tmpi
+                                    highPart = CN / 256
+                                    lowPart = CN - highPart * 256
+                                    plotDatatemp(cnt) = lowPart
+                                    plotDatatemp(cnt + 1) = highPart
                                     cnt += 2
 
                                 End If
@@ -1085,47 +1085,47 @@ Public Class SimulatorSvc
                                 cnt += 1
                                 plotDatatemp(cnt) = 80
                                 cnt += 1
-                                Dim travelTimeInMs, Distance As Double
+                                Dim travelTimeInMs, lowPart As Double
                                 travelTimeInMs = 8 / (_settings("max_speed") * 10) * 2000
                                 If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
-                                Dim tmpi As Integer = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                Dim highPart As Integer = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 plotDatatemp(cnt) = 160
                                 cnt += 1
                                 travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000
                                 If travelTimeInMs > simseq.closetime2(zoneIdx) / 10 * 2 Then travelTimeInMs = simseq.closetime2(zoneIdx) / 10 * 2
-                                tmpi = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                highPart = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 'Step2
                                 plotDatatemp(cnt) = 160
                                 cnt += 1
-                                Dim dist As Double = simseq.closetime2(zoneIdx) / 10
-                                dist *= 2
-                                tmpi = dist / 256
-                                Distance = dist - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                Dim closeTime As Double = simseq.closetime2(zoneIdx) / 10
+                                closeTime *= 2
+                                highPart = closeTime / 256
+                                lowPart = closeTime - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
                                 'Step3
                                 plotDatatemp(cnt) = 0
                                 cnt += 1
-                                travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + dist
-                                tmpi = travelTimeInMs / 256
-                                Distance = travelTimeInMs - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                travelTimeInMs = 16 / (_settings("max_speed") * 10) * 2000 + closeTime
+                                highPart = travelTimeInMs / 256
+                                lowPart = travelTimeInMs - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 3
                                 Dim CN As Integer = _cycleNumber
-                                tmpi = CN / 256
-                                Distance = CN - tmpi * 256
-                                plotDatatemp(cnt) = Distance
-                                plotDatatemp(cnt + 1) = tmpi
+                                highPart = CN / 256
+                                lowPart = CN - highPart * 256
+                                plotDatatemp(cnt) = lowPart
+                                plotDatatemp(cnt + 1) = highPart
                                 cnt += 2
 
                             End If
@@ -1150,24 +1150,24 @@ Public Class SimulatorSvc
     ''' changes nothing.
     ''' </summary>
     Private Sub SetValue(Command As String)
-        Dim commande As Command()
+        Dim commands As Command()
         Try
 
             If Command.Contains("=") Then
-                commande = _GetCommandVariableAndValue(Command)
-                For Each commandes In commande
+                commands = _GetCommandVariableAndValue(Command)
+                For Each pair In commands
                     _m_in_buf_start_inj.Name = "inj1"
-                    If commandes.Name = _m_in_buf_start_inj.Name Then
-                        _m_in_buf_start_inj.value = commandes.value
+                    If pair.Name = _m_in_buf_start_inj.Name Then
+                        _m_in_buf_start_inj.value = pair.value
                     End If
                     _m_in_buf_mold_closed.Name = "mold"
-                    If commandes.Name = _m_in_buf_mold_closed.Name Then
+                    If pair.Name = _m_in_buf_mold_closed.Name Then
                         ' Any mold value other than "0" counts as closed.
-                        _m_in_buf_mold_closed.value = commandes.value <> "0"
+                        _m_in_buf_mold_closed.value = pair.value <> "0"
                     End If
                     _p_Data_Gathered_Available.Name = "Gather"
-                    If commandes.Name = _p_Data_Gathered_Available.Name Then
-                        _p_Data_Gathered_Available.value = commandes.value
+                    If pair.Name = _p_Data_Gathered_Available.Name Then
+                        _p_Data_Gathered_Available.value = pair.value
                     End If
                 Next
 
@@ -1525,10 +1525,10 @@ Public Class SimulatorSvc
 
     Private Sub _CreatePointArray(ByVal Inj As Integer)
         Try
-            Dim InjectionitleDuration As Single = simseq.TotalCycletime
-            InjectionDuration = InjectionitleDuration * 1000
+            Dim injectionTime As Single = simseq.TotalCycletime
+            InjectionDuration = injectionTime * 1000
             Dim coolTime As Single = _settings("cool_time")
-            CycleTime = InjectionitleDuration * 1000 + coolTime * 1000
+            CycleTime = injectionTime * 1000 + coolTime * 1000
             Dim cnt As Integer = 0
 
             For i As Integer = 0 To 23
@@ -1546,34 +1546,34 @@ Public Class SimulatorSvc
                         plotDatatemp(cnt) = (val / 2 * 10)
                         cnt += 1
                         Dim duration As Single = ((val / 2) / _settings("max_speed")) * 5000
-                        Dim tmpi As Integer = duration / 256
-                        Dim tmp As Integer = duration - tmpi * 256
-                        plotDatatemp(cnt) = tmp
-                        plotDatatemp(cnt + 1) = tmpi
+                        Dim highPart As Integer = duration / 256
+                        Dim lowPart As Integer = duration - highPart * 256
+                        plotDatatemp(cnt) = lowPart
+                        plotDatatemp(cnt + 1) = highPart
                         cnt += 2
                         plotDatatemp(cnt) = 160
                         cnt += 1
                         val = 16
                         duration = (val / _settings("max_speed")) * 5000
-                        tmpi = duration / 256
-                        tmp = duration - tmpi * 256
-                        plotDatatemp(cnt) = tmp
-                        plotDatatemp(cnt + 1) = tmpi
+                        highPart = duration / 256
+                        lowPart = duration - highPart * 256
+                        plotDatatemp(cnt) = lowPart
+                        plotDatatemp(cnt + 1) = highPart
                         cnt += 2
                         plotDatatemp(cnt) = 160
                         cnt += 1
                         duration = simseq.TotalCycletime * 5000
-                        tmpi = duration / 256
-                        tmp = duration - tmpi * 256
-                        plotDatatemp(cnt) = tmp
-                        plotDatatemp(cnt + 1) = tmpi
+                        highPart = duration / 256
+                        lowPart = duration - highPart * 256
+                        plotDatatemp(cnt) = lowPart
+                        plotDatatemp(cnt + 1) = highPart
                         cnt += 2
                         cnt += 1
                         Dim CN As Integer = _cycleNumber
-                        tmpi = CN / 256
-                        tmp = CN - tmpi * 256
-                        plotDatatemp(cnt) = tmp
-                        plotDatatemp(cnt + 1) = tmpi
+                        highPart = CN / 256
+                        lowPart = CN - highPart * 256
+                        plotDatatemp(cnt) = lowPart
+                        plotDatatemp(cnt + 1) = highPart
                         cnt += 1
 
                     End If
@@ -1778,10 +1778,10 @@ Public Class SimulatorSvc
         Try
             elapsedTime2 += _calibrationRate
             'Simulate the cycle order
-            For years As Integer = 0 To 23
+            For i As Integer = 0 To 23
 
                 ' Open is replaced later in the same pass.
-                _zones(years).Status = ZoneStatus.Open
+                _zones(i).Status = ZoneStatus.Open
 
             Next
             If elapsedTime2 > 4000 Then

@@ -141,10 +141,10 @@ Public Class Zone
       Next
       ' Equal times give infinity or NaN, which fail in the loop below. Example: Distance(0)=30,
       ' Time(0)=0.5 gives 60, which passes.
-      Dim sateIsNaN() As Single = {Distance(0) / Time(0),
+      Dim speeds() As Single = {Distance(0) / Time(0),
                                    (Distance(1) - Distance(0)) / (Time(1) - Time(0)),
                                    (Distance(2) - Distance(3)) / (Time(3) - Time(2))}
-      For Each item As Single In sateIsNaN
+      For Each item As Single In speeds
         If Single.IsNaN(item) Or Single.IsInfinity(item) Then Return False
         If item > 300 OrElse item < 0 Then Return False
       Next
