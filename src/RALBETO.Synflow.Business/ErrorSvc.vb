@@ -92,7 +92,6 @@ Public Class ErrorSvc
         IO.Directory.CreateDirectory(FilePath)
       End If
 
-      Dim NewDirInfo As New System.IO.DirectoryInfo(FilePath)
       Dim FileError As String = FilePath & "\ErrorFile - Current.txt"
 
       ' The header is written only when the file is created, so every new file starts with column

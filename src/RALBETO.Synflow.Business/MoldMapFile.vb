@@ -479,9 +479,6 @@ Public Class MoldMapFile
         ' create filename from current path...
         Dim srcFile As String = System.IO.Path.GetFileName(_imageFile)
 
-        ' create filename from current name and extension
-        Dim dstFile As String = System.IO.Path.GetFileName(imagePath)
-
         ' check if same file exists at new location
         If srcFile = imageName And System.IO.File.Exists(imagePath) Then
           Return True ' their all ok....

@@ -223,8 +223,7 @@ Public Class MoldMapSvc
     Public Function GetMapDate(name As String) As Date Implements IMoldMapSvc.GetMapDate
         Dim MapPath = IO.Path.Combine(MoldPath, name & ".xml")
         ' Creation time, not last write, so saving over an existing file does not change it.
-        Dim Date1 = IO.File.GetCreationTime(MapPath)
-        Return Date1
+        Return IO.File.GetCreationTime(MapPath)
     End Function
 
     Public Function LoadMap(name As String) As MoldMapFile Implements IMoldMapSvc.LoadMap

@@ -480,10 +480,8 @@ Public Class Recipe
             Throw New ArgumentException("Recipe buffer must contain at least " & (offset + 238).ToString() & " bytes.")
         End If
 
-        Dim OFF As UInteger = zippedBuffer.First()
-
         ' The Name setter keeps only the first 32 of these 33 characters.
-        Me.Name = System.Text.Encoding.ASCII.GetString(zippedBuffer, offset + 0, 33 - 0)
+        Me.Name = System.Text.Encoding.ASCII.GetString(zippedBuffer, offset, 33)
         Me.Name = Me.Name.TrimEnd(New Char())
 
         Dim arrayBoolean() As Byte = AsciiHexHelpers.F3To24(zippedBuffer, offset + 33, 23)
@@ -532,18 +530,18 @@ Public Class Recipe
 
         ' Copy to PLC 190H (0 based index) for NP device  (Linq 424 use 0300H)
         For i As Integer = 0 To 23
-            Me.Zones(i).CalibrateOpen = CInt(GetWord(zippedBuffer, offset + 142 + i * 2))
+            Me.Zones(i).CalibrateOpen = GetWord(zippedBuffer, offset + 142 + i * 2)
         Next
 
         ' Copy to PLC 1BEH (0 based index) for NP device  (Linq 444 use 0302H)
         For i As Integer = 0 To 23
-            Me.Zones(i).CalibrateClose = CInt(GetWord(zippedBuffer, offset + 190 + i * 2))
+            Me.Zones(i).CalibrateClose = GetWord(zippedBuffer, offset + 190 + i * 2)
         Next
     End Sub
 
     Private Function GetWord(ByVal buffer As Byte(), ByVal offset As Integer) As Integer
         ' Big-endian: high byte first, giving 0-65535.
-        Return CInt(buffer(offset) * 256 + buffer(offset + 1))
+        Return buffer(offset) * 256 + buffer(offset + 1)
     End Function
 
     ''' <summary>

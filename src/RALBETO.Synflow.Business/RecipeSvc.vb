@@ -15,7 +15,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
     ''' Field initializers run before the constructor body, so the settings service is already set
     ''' when the constructor reads the retry values.
     ''' </summary>
-    Private ReadOnly _settings As ISettingsSvc = DirectCast(Locator.[Current].GetService(GetType(ISettingsSvc)), ISettingsSvc)
+    Private ReadOnly _settings As ISettingsSvc = DirectCast(Locator.Current.GetService(GetType(ISettingsSvc)), ISettingsSvc)
     Private WithEvents _usbDetect As UsbDetect
     Private _fileIoRetryCount As Integer
     Private _fileIoRetryInterval As Integer
@@ -30,7 +30,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         ' do not affect an existing instance.
         _fileIoRetryCount = CInt(_settings("FileIoRetryCount"))
         _fileIoRetryInterval = CInt(_settings("FileIoRetryInterval"))
-        _usbDetect = DirectCast(Locator.[Current].GetService(GetType(UsbDetect)), UsbDetect)
+        _usbDetect = DirectCast(Locator.Current.GetService(GetType(UsbDetect)), UsbDetect)
         _usbDetect.CheckUsb()
     End Sub
 
@@ -222,7 +222,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
     End Sub
 
     Public Function GetActiveRecipeName() As String Implements IRecipeSvc.GetActiveRecipeName
-        Dim schedulerService As ISchedulerSvc = Locator.[Current].GetService(Of ISchedulerSvc)()
+        Dim schedulerService As ISchedulerSvc = Locator.Current.GetService(Of ISchedulerSvc)()
         Return schedulerService.ActiveRecipe.Name
 
     End Function
@@ -231,7 +231,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
 
     Public Sub UpdateActiveRecipeName(newName As String) Implements IRecipeSvc.UpdateActiveRecipeName
         Try
-            Dim schedulerService As ISchedulerSvc = Locator.[Current].GetService(Of ISchedulerSvc)()
+            Dim schedulerService As ISchedulerSvc = Locator.Current.GetService(Of ISchedulerSvc)()
             Dim activeRecipe As Recipe = schedulerService.ActiveRecipe
             activeRecipe.Name = newName
             ' Writing the recipe back goes through the scheduler's setter, whether or not the
@@ -244,7 +244,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
 
     Public Sub UpdateRecipeNameOnMold(index As Integer, newName As String) Implements IRecipeSvc.UpdateRecipeNameOnMold
         Try
-            Dim schedulerService As ISchedulerSvc = Locator.[Current].GetService(Of ISchedulerSvc)()
+            Dim schedulerService As ISchedulerSvc = Locator.Current.GetService(Of ISchedulerSvc)()
             Dim moldRecipe As Recipe = schedulerService(index)
             moldRecipe.Name = newName
             schedulerService(index) = moldRecipe
@@ -323,7 +323,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         MoldRecipeIsEnabled = False
         Dim result As New List(Of FileExplorerItem)
         Try
-            Dim schedulerService As ISchedulerSvc = Locator.[Current].GetService(Of ISchedulerSvc)()
+            Dim schedulerService As ISchedulerSvc = Locator.Current.GetService(Of ISchedulerSvc)()
 
             For i As Integer = 0 To 8 - 1
                 Dim recipeName As String = schedulerService(i).Name.Trim
@@ -399,7 +399,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
 
     Public Sub DeleteRecipeFromMold(recipeIndex As Integer) Implements IRecipeSvc.DeleteRecipeFromMold
         Try
-            Dim schedulerService As ISchedulerSvc = Locator.[Current].GetService(Of ISchedulerSvc)()
+            Dim schedulerService As ISchedulerSvc = Locator.Current.GetService(Of ISchedulerSvc)()
             ' A slot is cleared by overwriting it with a new Recipe, because nothing is removed
             ' from the scheduler.
             schedulerService(recipeIndex) = New Recipe()
@@ -445,7 +445,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         Get
             ' DataPath is read once and then cached, so later changes to it are not picked up.
             If _recipePath Is Nothing Then
-                _recipePath = Path.Combine(Locator.[Current].GetService(Of ISchedulerSvc)().DataPath, "Recipes")
+                _recipePath = Path.Combine(Locator.Current.GetService(Of ISchedulerSvc)().DataPath, "Recipes")
             End If
             Return _recipePath
         End Get

@@ -47,7 +47,6 @@ Public Class RecordSvc
             If Not rfi.Exists Then
                 Directory.CreateDirectory(rawTracesFolder)
             End If
-            Dim rdi As New DirectoryInfo(rawTracesFolder)
             Dim fileName As String
 
             If (stepB) Then
@@ -85,19 +84,19 @@ Public Class RecordSvc
             ' 0, 1 and 3, and Err (always 0.0) only after i = 0.
             For i As Integer = 0 To 3
 
-                rawStep += Format([step].Distance(i), "0.000").ToString() & vbTab
-                rawStep += Format([step](i), "0.000").ToString() & vbTab
+                rawStep += Format([step].Distance(i), "0.000") & vbTab
+                rawStep += Format([step](i), "0.000") & vbTab
                 Select Case i
                     Case 0
-                        rawStep += Format([step].Distance(i) / [step](i), "0.0").ToString() & vbTab
+                        rawStep += Format([step].Distance(i) / [step](i), "0.0") & vbTab
                     Case 1
                         ' V2 is the slope between points 0 and 1. For example, distances 1.0 and
                         ' 3.0 with indexer values 2.0 and 4.0 give (3-1)/(4-2) = 1.0.
-                        rawStep += Format(([step].Distance(1) - [step].Distance(0)) / ([step](1) - [step](0)), "0.0").ToString() & vbTab
+                        rawStep += Format(([step].Distance(1) - [step].Distance(0)) / ([step](1) - [step](0)), "0.0") & vbTab
                     Case 3
-                        rawStep += Format(([step].Distance(2) - [step].Distance(3)) / ([step](3) - [step](2)), "0.0").ToString() & vbTab
+                        rawStep += Format(([step].Distance(2) - [step].Distance(3)) / ([step](3) - [step](2)), "0.0") & vbTab
                 End Select
-                If i = 0 Then rawStep += Format(0, "0.0").ToString() & vbTab
+                If i = 0 Then rawStep += Format(0, "0.0") & vbTab
 
             Next
             sw2.WriteLine(rawStep)

@@ -970,7 +970,7 @@ Public Class SchedulerSvc
          If (timing > 0) Then
             ' Distance byte times 100 over the time, capped at 495 and stored divided by 5.
             ' Example: 50 over a time of 20 gives 250, so velocity is 50.
-            Dim position As Single = Single.Parse(CInt((zoneData(index + 1) * 100))) / timing
+            Dim position As Single = CSng(zoneData(index + 1) * 100) / timing
             If (position > 495) Then
                position = 495
             End If
@@ -1001,7 +1001,7 @@ Public Class SchedulerSvc
    ''' Little-endian: bytes 16, 39 give 16 + 39*256 = 10000.
    ''' </summary>
    Private Function GetWord(ByVal buffer As Byte(), ByVal offset As Integer) As Integer
-      Return CInt(buffer(offset) + (buffer(offset + 1) * 256))
+      Return buffer(offset) + (buffer(offset + 1) * 256)
    End Function
 
    Private Sub ParseCurrentRecipeResponse(ByVal buffer As Byte())
@@ -1225,8 +1225,8 @@ Public Class SchedulerSvc
       End Try
    End Sub
 
-   Private Sub _WriteTracesFile(zoneId As Object)
-      Me._recordSvc.WriteTracesParallel({CInt(zoneId)})
+   Private Sub _WriteTracesFile(zoneId As Integer)
+      Me._recordSvc.WriteTracesParallel({zoneId})
    End Sub
 #End Region
 

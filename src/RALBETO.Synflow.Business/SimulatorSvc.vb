@@ -140,7 +140,7 @@ Public Class SimulatorSvc
         _fwVersions.JunctionBoxSensor = 6
         ' Always 24 zones, 0 to 23, matching the 24-slot per-zone arrays. Pins only decides
         ' which of them are simulated.
-        _zones = Array.CreateInstance(GetType(Zone), 24)
+        _zones = New Zone(23) {}
         For i = 0 To _zones.Count() - 1
             _zones(i) = New Zone
         Next
@@ -546,7 +546,6 @@ Public Class SimulatorSvc
                 ' plot consumer is running.
                 _simTask = Task.Run(Sub()
                                         Try
-                                            Dim lastcycleTime As DateTime = System.DateTime.Now
                                             Do While True
                                                 _simTaskCancellationTokenSource.Token.ThrowIfCancellationRequested()
                                                 System.Threading.Thread.Sleep(_simulationRate)
@@ -707,10 +706,8 @@ Public Class SimulatorSvc
 
     Public Function GetValue(mode As SchedulerOperatingMode) As String
         Try
-            Dim stats As String = String.Empty
             If mode = SchedulerOperatingMode.Idle Then
-                stats = Join(_CurrentPos, " ")
-                Return stats
+                Return Join(_CurrentPos, " ")
 
             ElseIf mode = SchedulerOperatingMode.Run Then
                 ' Each record is 16 values: zone id, four steps of (distance, time low, time

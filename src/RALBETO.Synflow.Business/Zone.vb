@@ -19,8 +19,7 @@ Public Class Zone
 
   Public Property IsB As Boolean
     Get
-      Dim Result As Boolean = _isB
-      Return Result
+      Return _isB
     End Get
     Friend Set(value As Boolean)
       _isB = value
@@ -66,7 +65,6 @@ Public Class Zone
         For i As Integer = 0 To 3
           Me.Distance(i) = .Distance(i)
           Me.Time(i) = .Time(i)
-          Me.Distance(i) = .Distance(i)
         Next
       End With
     End Sub
