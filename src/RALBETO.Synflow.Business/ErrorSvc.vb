@@ -37,11 +37,11 @@ Public Class ErrorSvc
     Else
       ' IDs 24 to 47 are the B move of zone ID-24, so 30 becomes zone 6, B. ID -1 is a system
       ' fault with no zone or cycle.
-      Dim Zone = CInt(IIf(ZoneID > 23, ZoneID - 24, ZoneID))
+      Dim Zone = CInt(IIf(ZoneID > SYSTEM_MAX_ZONES_MINUS_ONE, ZoneID - SystemConnectedZones, ZoneID))
       With Locator.Current.GetService(Of ISchedulerSvc).Zones(Zone)
         Data.ID = Zone
 
-        If ZoneID > 23 Then
+        If ZoneID > SYSTEM_MAX_ZONES_MINUS_ONE Then
           Data.CycleNumber = .StepB.CycleNumber
           Data.IsB = True
         Else

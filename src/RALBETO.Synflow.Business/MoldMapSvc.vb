@@ -48,7 +48,7 @@ Public Class MoldMapSvc
                 End If
                 ' Runs whenever the saved mold name fails to load. The count of 24 and the reset
                 ' nozzle locations then apply even when DefaultMoldMap.xml loaded.
-                Me.MapFile.Count = 24
+                Me.MapFile.Count = SystemConnectedZones
                 MoldMapSourceHelper.ResetNozzleLocations(Me.MapFile, Nothing)
 
             End If
@@ -78,7 +78,7 @@ Public Class MoldMapSvc
                 MapFile.SetToDefaultImage()
             End Try
         End If
-        Me.MapFile.Count = 24
+        Me.MapFile.Count = SystemConnectedZones
         MoldMapSourceHelper.ResetNozzleLocations(Me.MapFile, Nothing)
 
         _serialNumber += 1

@@ -17,7 +17,7 @@ Public Class Recipe
 
         _recipeSvc = Locator.Current.GetService(Of IRecipeSvc)()
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Zones(i) = New Zone()
         Next i
     End Sub
@@ -64,7 +64,7 @@ Public Class Recipe
         Me.Flag8_16mm = recipe.Flag8_16mm
         Me.Name = recipe.Name
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.EnableA(i) = recipe.EnableA(i)
             Me.HoldA(i) = recipe.HoldA(i)
             Me.DistA(i) = recipe.DistA(i)
@@ -153,7 +153,7 @@ Public Class Recipe
     End Class
 
     ' 24 zones exactly.
-    Public ReadOnly Zones(23) As Zone
+    Public ReadOnly Zones(SYSTEM_MAX_ZONES_MINUS_ONE) As Zone
 
     ''' <summary>
     ''' When True, MaximumDestination is 10 instead of 18 and MonitorA expects distance 7.5 instead
@@ -169,7 +169,7 @@ Public Class Recipe
         End Get
         Set(ByVal value As String)
             ' Keeps at most 32 characters; value must not be Nothing.
-            _sName = value.Substring(0, IIf(value.Length > 32, 32, value.Length))
+            _sName = value.Substring(0, IIf(value.Length > SYSTEM_NAME_LEN, SYSTEM_NAME_LEN, value.Length))
         End Set
     End Property
 
@@ -266,7 +266,7 @@ Public Class Recipe
     ''' </summary>
     Public ReadOnly Property GetNumberOfMove As Integer
         Get
-            For i As Integer = 0 To 23
+            For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                 If EnableB(i) Then
                     Return 2
                 End If
@@ -278,7 +278,7 @@ Public Class Recipe
     Public ReadOnly Property GetNumberOfEnableZones As Integer
         Get
             GetNumberOfEnableZones = 0
-            For i As Integer = 0 To 23
+            For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                 If Me.Active(i) Then
                     GetNumberOfEnableZones = GetNumberOfEnableZones + 1
                 End If
@@ -361,7 +361,7 @@ Public Class Recipe
             Me.Flag8_16mm = .Flag8_16mm
             Me.Name = .Name
 
-            For i As Integer = 0 To 23
+            For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
 
                 Me.EnableA(i) = .EnableA(i)
                 Me.HoldA(i) = .HoldA(i)
@@ -406,60 +406,60 @@ Public Class Recipe
 
         Dim logicalArray(24) As Byte
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             ' VB converts True to 255 and False to 0.
             logicalArray(i) = CByte(Me.Zones(i).StepA.Enable)
         Next
 
-        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, 23), 0, zippedBuffer, 33, 3)
+        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, SYSTEM_MAX_ZONES_MINUS_ONE), 0, zippedBuffer, 33, 3)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             logicalArray(i) = CByte(Me.Zones(i).StepA.Hold)
         Next
 
-        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, 23), 0, zippedBuffer, 36, 3)
+        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, SYSTEM_MAX_ZONES_MINUS_ONE), 0, zippedBuffer, 36, 3)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             ' Stored in tenths, so 1.5 becomes 15. CByte rounds and throws for negative results or
             ' results above 255, roughly distances over 25.5.
             zippedBuffer(39 + i) = CByte(Me.Zones(i).StepA.Distance * 10.0F)
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             ' FrvPct must fit 0-255 or CByte throws.
             zippedBuffer(63 + i) = CByte(Me.Zones(i).StepA.FrvPct)
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             logicalArray(i) = CByte(Me.Zones(i).StepB.Enable)
         Next
 
-        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, 23), 0, zippedBuffer, 87, 3)
+        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, SYSTEM_MAX_ZONES_MINUS_ONE), 0, zippedBuffer, 87, 3)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             logicalArray(i) = CByte(Me.Zones(i).StepB.Hold)
         Next
 
-        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, 23), 0, zippedBuffer, 90, 3)
+        Array.Copy(AsciiHexHelpers.F24To3(logicalArray, SYSTEM_MAX_ZONES_MINUS_ONE), 0, zippedBuffer, 90, 3)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             zippedBuffer(93 + i) = CByte(Me.Zones(i).StepB.Distance * 10.0F)
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             zippedBuffer(117 + i) = CByte(Me.Zones(i).StepB.FrvPct)
         Next
 
         zippedBuffer(141) = CByte(Me.Flag8_16mm)
 
         ' Copy to PLC 190H (0 based index) for NP device  (Linq 424 use 0300H) 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             ' Big-endian words: 1000 is stored as 03 E8.
             PutWord(zippedBuffer, 142 + i * 2, Me.Zones(i).CalibrateOpen)
         Next
 
         ' Copy to PLC 1BEH (0 based index) for NP device  (Linq 444 use 0302H) 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             PutWord(zippedBuffer, 190 + i * 2, Me.Zones(i).CalibrateClose)
         Next
 
@@ -476,52 +476,52 @@ Public Class Recipe
 
     Private Sub PopulateFromZippedBuffer(ByVal zippedBuffer As Byte(), ByVal offset As Integer)
         ' Reads up to offset + 237, so 238 bytes are needed after offset.
-        If zippedBuffer.Count - offset < 238 Then
-            Throw New ArgumentException("Recipe buffer must contain at least " & (offset + 238).ToString() & " bytes.")
+        If zippedBuffer.Count - offset < SYSTEM_TX_RCP_LEN Then
+            Throw New ArgumentException("Recipe buffer must contain at least " & (offset + SYSTEM_TX_RCP_LEN).ToString() & " bytes.")
         End If
 
         ' The Name setter keeps only the first 32 of these 33 characters.
         Me.Name = System.Text.Encoding.ASCII.GetString(zippedBuffer, offset, 33)
         Me.Name = Me.Name.TrimEnd(New Char())
 
-        Dim arrayBoolean() As Byte = AsciiHexHelpers.F3To24(zippedBuffer, offset + 33, 23)
+        Dim arrayBoolean() As Byte = AsciiHexHelpers.F3To24(zippedBuffer, offset + 33, SYSTEM_MAX_ZONES_MINUS_ONE)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepA.Enable = CBool(arrayBoolean(i))
         Next
 
-        arrayBoolean = AsciiHexHelpers.F3To24(zippedBuffer, offset + 36, 23)
+        arrayBoolean = AsciiHexHelpers.F3To24(zippedBuffer, offset + 36, SYSTEM_MAX_ZONES_MINUS_ONE)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepA.Hold = CBool(arrayBoolean(i))
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             ' Tenths back to units: 15 becomes 1.5.
             Me.Zones(i).StepA.Distance = CSng(zippedBuffer(offset + 39 + i) / 10.0)
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepA.FrvPct = CInt(zippedBuffer(offset + 63 + i))
         Next
 
-        arrayBoolean = AsciiHexHelpers.F3To24(zippedBuffer, offset + 87, 23)
+        arrayBoolean = AsciiHexHelpers.F3To24(zippedBuffer, offset + 87, SYSTEM_MAX_ZONES_MINUS_ONE)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepB.Enable = CBool(arrayBoolean(i))
         Next
 
-        arrayBoolean = AsciiHexHelpers.F3To24(zippedBuffer, offset + 90, 23)
+        arrayBoolean = AsciiHexHelpers.F3To24(zippedBuffer, offset + 90, SYSTEM_MAX_ZONES_MINUS_ONE)
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepB.Hold = CBool(arrayBoolean(i))
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepB.Distance = CSng(zippedBuffer(offset + 93 + i) / 10.0)
         Next
 
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).StepB.FrvPct = CInt(zippedBuffer(offset + 117 + i))
         Next
 
@@ -529,12 +529,12 @@ Public Class Recipe
         Me.Flag8_16mm = CBool(zippedBuffer(offset + 141))
 
         ' Copy to PLC 190H (0 based index) for NP device  (Linq 424 use 0300H)
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).CalibrateOpen = GetWord(zippedBuffer, offset + 142 + i * 2)
         Next
 
         ' Copy to PLC 1BEH (0 based index) for NP device  (Linq 444 use 0302H)
-        For i As Integer = 0 To 23
+        For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             Me.Zones(i).CalibrateClose = GetWord(zippedBuffer, offset + 190 + i * 2)
         Next
     End Sub

@@ -74,7 +74,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
                             End If
 
                             ' Zone indexes 0 to 23 must match the 24 zones written by SaveRecipe.
-                            For i As Integer = 0 To 23
+                            For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                                 .ReadToFollowing("Zone")
                                 If .ReadToFollowing("EnableA") Then
                                     .Read()
@@ -186,7 +186,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
                         .WriteElementString("Flag8_16mm", CStr(NewRecipe.Flag8_16mm))
                         .WriteElementString("Name", NewRecipe.Name)
 
-                        For ZoneIndex As Integer = 0 To 23
+                        For ZoneIndex As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                             .WriteStartElement("Zone")
                             ' The zone attribute is 1-based, so index 0 is written as zone "1".
                             .WriteAttributeString("Name", CStr((ZoneIndex + 1)))
@@ -325,7 +325,7 @@ Public Class RecipeSvc : Implements IEnableLogger, IRecipeSvc
         Try
             Dim schedulerService As ISchedulerSvc = Locator.Current.GetService(Of ISchedulerSvc)()
 
-            For i As Integer = 0 To 8 - 1
+            For i As Integer = 0 To SYSTEM_JBRECIPE_COUNT - 1
                 Dim recipeName As String = schedulerService(i).Name.Trim
                 If recipeName.Length > 0 Then
                     result.Add(New FileExplorerItem(recipeName, "", "", FileExplorerItemType.Recipe))

@@ -22,15 +22,15 @@ Public Class RecordSvc
             Dim stepB As Boolean
             ' Ids 0-23 are step A of that zone and 24-47 are step B; anything above 47 is dropped
             ' below. For example, id 30 is zone 6, step B, written to "Zone 7B.txt".
-            If (id < 24) Then
+            If (id < SystemConnectedZones) Then
                 zoneId = id
                 stepB = False
             Else
-                zoneId = id - 24
+                zoneId = id - SystemConnectedZones
                 stepB = True
             End If
 
-            If (zoneId > 23) Then Return
+            If (zoneId > SYSTEM_MAX_ZONES_MINUS_ONE) Then Return
 
             Dim zone As Zone = Locator.Current.GetService(Of ISchedulerSvc).Zones(zoneId)
             Dim [step] As Zone.ZoneStep

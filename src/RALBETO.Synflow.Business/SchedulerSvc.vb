@@ -82,17 +82,17 @@ Public Class SchedulerSvc
    ''' The default of 4 (bothP1plusDelta) holds until the constructor loads the PlotMode user
    ''' setting.
    ''' </summary>
-   Private Plot_Mode As PlotMode = 4
+   Private Plot_Mode As PlotMode = PlotMode.bothP1plusDelta
    Private _calibrationBackup As Recipe = Nothing
    Private _activeRecipe As Recipe = Nothing
    Private _cycleNumber As Integer
    Private _dataPath As String = Nothing
    Private _inCycle As Boolean = False
    Private _isConnected As Boolean = False
-   Private _junctionBoxRecipes(7) As Recipe
+   Private _junctionBoxRecipes(SYSTEM_JBRECIPE_COUNT - 1) As Recipe
    Private _online As Boolean = False
    Private _operatingMode As SchedulerOperatingMode = SchedulerOperatingMode.Idle
-   Private _zones(23) As Zone
+   Private _zones(SYSTEM_MAX_ZONES_MINUS_ONE) As Zone
    Public Event Connected() Implements ISchedulerSvc.Connected
    Public Event DataAvailable() Implements ISchedulerSvc.DataAvailable
    Public Event Disconnected(sender As Object, e As EventArgs) Implements ISchedulerSvc.Disconnected
@@ -114,7 +114,7 @@ Public Class SchedulerSvc
 
       Me.Plot_Mode = Me._recipeSvc.GetUserSetting("PlotMode")
 
-      For i As Integer = 0 To 23
+      For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
          Me._zones(i) = New Zone
       Next
 
@@ -201,7 +201,7 @@ Public Class SchedulerSvc
 
    Public Property JunctionBoxRecipe(ByVal index As Integer) As Recipe Implements ISchedulerSvc.JunctionBoxRecipe
       Get
-         If index < 0 Or index > 7 Then
+         If index < 0 Or index > SYSTEM_JBRECIPE_COUNT - 1 Then
             Throw New ArgumentException(Language.sTxt("SchedulerArgumentEx") & index.ToString & ".")
          End If
 
@@ -213,7 +213,7 @@ Public Class SchedulerSvc
       End Get
 
       Set(ByVal newValue As Recipe)
-         If index < 0 Or index > 7 Then
+         If index < 0 Or index > SYSTEM_JBRECIPE_COUNT - 1 Then
             Throw New ArgumentException(Language.sTxt("SchedulerArgumentEx") & index.ToString & ".")
          End If
 
@@ -357,12 +357,12 @@ Public Class SchedulerSvc
          _rcpTxBuffer(2) = &H3
          _rcpTxBuffer(3) = &H0
          ' The data length of 238 must match the number of recipe bytes copied in at offset 5.
-         _rcpTxBuffer(4) = 238
+         _rcpTxBuffer(4) = SYSTEM_TX_RCP_LEN
          _savedRcpTxBuffer(0) = &H14
          _savedRcpTxBuffer(1) = &H10
          _savedRcpTxBuffer(2) = &H4
          _savedRcpTxBuffer(3) = &H0
-         _savedRcpTxBuffer(4) = 238
+         _savedRcpTxBuffer(4) = SYSTEM_TX_RCP_LEN
       Catch ex As Exception
          Me.Log().ErrorException("SchedulerSvc::Initialize ", ex)
       End Try
@@ -664,7 +664,7 @@ Public Class SchedulerSvc
 
          Case IoCommands.WriteActiveRecipe
             ' Needs an active recipe whose zipped buffer holds at least 238 bytes.
-            Array.Copy(Me._activeRecipe.GetZippedBuffer(), 0, Me._rcpTxBuffer, 5, 238)
+            Array.Copy(Me._activeRecipe.GetZippedBuffer(), 0, Me._rcpTxBuffer, 5, SYSTEM_TX_RCP_LEN)
             sendChecksum = True
             commandToSend = Me._rcpTxBuffer
 
@@ -683,7 +683,7 @@ Public Class SchedulerSvc
             Me._savedRcpTxBuffer(0) = &H14 + index
             Me._savedRcpTxBuffer(2) = 4 + index
             ' The slot must hold a recipe when this command runs.
-            Array.Copy(Me._junctionBoxRecipes(index).GetZippedBuffer(), 0, Me._savedRcpTxBuffer, 5, 238)
+            Array.Copy(Me._junctionBoxRecipes(index).GetZippedBuffer(), 0, Me._savedRcpTxBuffer, 5, SYSTEM_TX_RCP_LEN)
             sendChecksum = True
             commandToSend = Me._savedRcpTxBuffer
 
@@ -852,7 +852,7 @@ Public Class SchedulerSvc
             Case SchedulerCommands.CurrentRecipe
                Me.ParseCurrentRecipeResponse(buffer)
 
-            Case 20 To 27
+            Case SchedulerCommands.SavedRecipe1 To SchedulerCommands.SavedRecipe8
                Me.ParseSavedRecipeResponse(buffer, command)
          End Select
 
@@ -896,7 +896,7 @@ Public Class SchedulerSvc
       ' b3 = reserved
       ' b2..b0 = zone status, see enum ZoneStatus
 
-      For index = 0 To 23
+      For index = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
          Dim currentZone As Zone = Me.Zones(index)
          ' Status bytes for zones 0..23 start at offset 3; byte 27 is the in-cycle flag.
          Dim status As Integer = buffer(index + 3)
@@ -976,10 +976,10 @@ Public Class SchedulerSvc
             End If
 
             ' Ids below 24 are step A of that zone; higher ids are step B of zone id - 24.
-            If zoneID < 24 Then
+            If zoneID < SystemConnectedZones Then
                Me.Zones(zoneID).StepA.Velocity = Single.Parse(position / 5)
             Else
-               Me.Zones(zoneID - 24).StepB.Velocity = Single.Parse(position / 5)
+               Me.Zones(zoneID - SystemConnectedZones).StepB.Velocity = Single.Parse(position / 5)
             End If
          End If
 
@@ -1015,14 +1015,14 @@ Public Class SchedulerSvc
 
    Private Sub ParseSavedRecipeResponse(ByVal buffer As Byte(), ByVal command As SchedulerCommands)
       ' Commands 20..27 map to slots 0..7.
-      Dim index As Integer = command - 20
+      Dim index As Integer = command - SchedulerCommands.SavedRecipe1
       Me._junctionBoxRecipes(index) = New Recipe(buffer, 3)   ' offset of 3 to skip over the header in the messge.
    End Sub
 #End Region
 
 #Region "Properties used to change other properties"
    Private Function GetJunctionBoxRecipeIndexByName(ByVal name As String) As Integer
-      For index As Integer = 0 To 7
+      For index As Integer = 0 To SYSTEM_JBRECIPE_COUNT - 1
          If Me._junctionBoxRecipes(index) IsNot Nothing AndAlso Me._junctionBoxRecipes(index).Name = name Then
             Return index
          End If
@@ -1152,12 +1152,12 @@ Public Class SchedulerSvc
                   Dim stepData As Zone.ZoneStep
                   Dim tempIsHoldingPressure As Boolean = False
 
-                  If zoneId < 24 Then
+                  If zoneId < SystemConnectedZones Then
                      stepData = Me._zones(zoneId).StepA
                      tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldA(zoneId)
                   ElseIf zoneId <= 48 Then
-                     stepData = Me._zones(zoneId - 24).StepB
-                     tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldB(zoneId - 24)
+                     stepData = Me._zones(zoneId - SystemConnectedZones).StepB
+                     tempIsHoldingPressure = Me._activeRecipe IsNot Nothing AndAlso Me._activeRecipe.HoldB(zoneId - SystemConnectedZones)
                   Else
                      Exit For
                   End If

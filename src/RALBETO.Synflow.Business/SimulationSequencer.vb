@@ -100,7 +100,7 @@ Public Class SimulationSequencer
     Public Sub createXMLFile()
         Dim SimSeq As New SimulationSequencerFile
         SimSeq.Sequences = New List(Of SimulationSequencerFile.Sequence)
-        For i = 0 To 23
+        For i = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
             SimSeq.Sequences.Add(New SimulationSequencerFile.Sequence)
             Dim sequence As SimulationSequencerFile.Sequence = SimSeq.Sequences(i)
             sequence.ZoneID = i
@@ -165,7 +165,7 @@ Public Class SimulationSequencer
         Get
             TotalCycletime = 1.0
             Dim NumOfPins As Object = Locator.Current.GetService(GetType(IRecipeSvc)).GetUserSetting("NumberOfPinsToSimulate")
-            For i = 0 To 23
+            For i = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                 ' AndAlso keeps zones at or past the pin count from being read.
                 If i < NumOfPins AndAlso Time1(i) + Time2(i) > TotalCycletime Then
                     TotalCycletime = Time1(i) + Time2(i)

@@ -34,16 +34,16 @@ Public Class SimulatorSvc
     ''' </summary>
     Private plotDatatemp() As Integer = New Integer(768) {}
 
-    Private ReadOnly _AutoPosArr(23) As String
-    Private ReadOnly _CurrentPos(23) As String
-    Private ReadOnly PositionArr(23)() As String
-    Private ReadOnly _Vel(23) As String
+    Private ReadOnly _AutoPosArr(SYSTEM_MAX_ZONES_MINUS_ONE) As String
+    Private ReadOnly _CurrentPos(SYSTEM_MAX_ZONES_MINUS_ONE) As String
+    Private ReadOnly PositionArr(SYSTEM_MAX_ZONES_MINUS_ONE)() As String
+    Private ReadOnly _Vel(SYSTEM_MAX_ZONES_MINUS_ONE) As String
     Private _RealTimeCallCount As Integer = 0
 
-    Private ReadOnly DataSamble(23) As Integer
-    Private ReadOnly _ledClosed(23) As StringVariable
-    Private ReadOnly _ledEnabled(23) As StringVariable
-    Private ReadOnly _ledOpened(23) As StringVariable
+    Private ReadOnly DataSamble(SYSTEM_MAX_ZONES_MINUS_ONE) As Integer
+    Private ReadOnly _ledClosed(SYSTEM_MAX_ZONES_MINUS_ONE) As StringVariable
+    Private ReadOnly _ledEnabled(SYSTEM_MAX_ZONES_MINUS_ONE) As StringVariable
+    Private ReadOnly _ledOpened(SYSTEM_MAX_ZONES_MINUS_ONE) As StringVariable
     Private _p_mold_closed_PT As BooleanVariable
 
     Private _p_Data_Gathered_Available As StringVariable
@@ -71,7 +71,7 @@ Public Class SimulatorSvc
     Private WithEvents EndCycleTimer As System.Timers.Timer = New System.Timers.Timer
     Private NeedtoEndcycle As Boolean = False
     Private speed As Single = 0
-    Private ReadOnly EllapsedCycleTimer(23) As Single
+    Private ReadOnly EllapsedCycleTimer(SYSTEM_MAX_ZONES_MINUS_ONE) As Single
     Private InjectionDuration, CycleTime As Object
     Private ReadOnly FullSpeed As Single
     ' 16 mm full stroke in 1000 ms
@@ -140,7 +140,7 @@ Public Class SimulatorSvc
         _fwVersions.JunctionBoxSensor = 6
         ' Always 24 zones, 0 to 23, matching the 24-slot per-zone arrays. Pins only decides
         ' which of them are simulated.
-        _zones = New Zone(23) {}
+        _zones = New Zone(SYSTEM_MAX_ZONES_MINUS_ONE) {}
         For i = 0 To _zones.Count() - 1
             _zones(i) = New Zone
         Next
@@ -281,11 +281,11 @@ Public Class SimulatorSvc
         End Set
     End Property
 
-    Private ReadOnly _junctionBoxRecipes(7) As Recipe
+    Private ReadOnly _junctionBoxRecipes(SYSTEM_JBRECIPE_COUNT - 1) As Recipe
     Public Property JunctionBoxRecipe(index As Integer) As Recipe Implements ISchedulerSvc.JunctionBoxRecipe
         Get
             ' Eight slots, 0 to 7. Files are numbered from 1, so slot 0 is JBRecipe-1.
-            If index < 0 Or index > 7 Then
+            If index < 0 Or index > SYSTEM_JBRECIPE_COUNT - 1 Then
                 Throw New ArgumentException(Language.sTxt("SchedulerArgumentEx"))
             Else
                 If _junctionBoxRecipes(index) Is Nothing Then
@@ -297,7 +297,7 @@ Public Class SimulatorSvc
             End If
         End Get
         Set(value As Recipe)
-            If index < 0 Or index > 7 Then
+            If index < 0 Or index > SYSTEM_JBRECIPE_COUNT - 1 Then
                 Throw New ArgumentException(Language.sTxt("SchedulerArgumentEx"))
             Else
                 ' Saved only when the slot is empty or the recipe differs.
@@ -437,7 +437,7 @@ Public Class SimulatorSvc
             _m_in_buf_mold_closed.value = False
 
 
-            For i = 0 To 7
+            For i = 0 To SYSTEM_JBRECIPE_COUNT - 1
                 _junctionBoxRecipes(i) = New Recipe("JBRecipe-" & (i + 1).ToString & ".xml", SystemSimJBRecipesPath)
             Next
 
@@ -493,7 +493,7 @@ Public Class SimulatorSvc
     ''' Initialize does, because Name is read without a Nothing check.
     ''' </summary>
     Private Function GetJunctionBoxRecipeIndexByName(name As String) As Integer
-        For i = 0 To 7
+        For i = 0 To SYSTEM_JBRECIPE_COUNT - 1
             If _junctionBoxRecipes(i).Name = name Then
                 Return i
             End If
@@ -612,12 +612,12 @@ Public Class SimulatorSvc
                             Dim stepData As Zone.ZoneStep
                             ' Ids below 24 are move A. Higher ids are move B of zone id minus
                             ' 24.
-                            If zone < 24 Then
+                            If zone < SystemConnectedZones Then
                                 stepData = _zones(zone).StepA
                                 isHolding = _activeRecipe.HoldA(zone)
                             ElseIf zone <= 48 Then
-                                stepData = _zones(zone - 24).StepB
-                                isHolding = _activeRecipe.HoldB(zone - 24)
+                                stepData = _zones(zone - SystemConnectedZones).StepB
+                                isHolding = _activeRecipe.HoldB(zone - SystemConnectedZones)
                             Else
                                 'INVALID ZONE ID
                                 Exit For
@@ -718,7 +718,7 @@ Public Class SimulatorSvc
                 plotDatatemp(0) = &HFF
                 Dim moldMapSvc As IMoldMapSvc = DirectCast(Locator.Current.GetService(GetType(IMoldMapSvc)), IMoldMapSvc)
                 Dim cnt As Integer = 0
-                For zoneIdx As Integer = 0 To 23
+                For zoneIdx As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                     If _activeRecipe(zoneIdx) Then
                         ' A zero closetime1 counts as False, so the zone gets no move-A record
                         ' at all.
@@ -972,7 +972,7 @@ Public Class SimulatorSvc
                                 If _activeRecipe.HoldB(zoneIdx) = False Then
                                     'Recipe active normal step
                                     'Step1
-                                    plotDatatemp(cnt) = zoneIdx + 24
+                                    plotDatatemp(cnt) = zoneIdx + SystemConnectedZones
                                     cnt += 1
                                     Dim distance As Single = _activeRecipe.DistB(zoneIdx)
                                     Dim travelTimeInMs, lowPart As Double
@@ -1025,7 +1025,7 @@ Public Class SimulatorSvc
                                 Else
                                     'Recipe active first step only if holdB
                                     'Step1
-                                    plotDatatemp(cnt) = zoneIdx + 24
+                                    plotDatatemp(cnt) = zoneIdx + SystemConnectedZones
                                     cnt += 1
                                     Dim distance As Single = _activeRecipe.DistB(zoneIdx)
                                     Dim travelTimeInMs, lowPart As Double
@@ -1078,7 +1078,7 @@ Public Class SimulatorSvc
                             ElseIf moldMapSvc.ActiveMap(zoneIdx).Controllable = False Then
                                 'Recipe or maping deactive
                                 'Step1
-                                plotDatatemp(cnt) = zoneIdx + 24
+                                plotDatatemp(cnt) = zoneIdx + SystemConnectedZones
                                 cnt += 1
                                 plotDatatemp(cnt) = 80
                                 cnt += 1
@@ -1498,7 +1498,7 @@ Public Class SimulatorSvc
     Private Sub _ClearPointArray(ByVal Inj As Integer)
         Try
             Dim i As Integer
-            For i = 0 To 23
+            For i = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
 
                 EllapsedCycleTimer(i) = 0
                 DataSamble(i) = 0
@@ -1507,7 +1507,7 @@ Public Class SimulatorSvc
             speed = 0
             _p_SampleTime.value = 0
 
-            For i = 0 To 23
+            For i = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                 ReDim PositionArr(i)(0)
                 PositionArr(i)(0) = _CurrentPos(i)
             Next
@@ -1528,7 +1528,7 @@ Public Class SimulatorSvc
             CycleTime = injectionTime * 1000 + coolTime * 1000
             Dim cnt As Integer = 0
 
-            For i As Integer = 0 To 23
+            For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
                 If _activeRecipe(i) Then
                     If _activeRecipe.EnableA(i) = False And _activeRecipe.EnableB(i) = False Then
                         'Zone not active
@@ -1775,7 +1775,7 @@ Public Class SimulatorSvc
         Try
             elapsedTime2 += _calibrationRate
             'Simulate the cycle order
-            For i As Integer = 0 To 23
+            For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
 
                 ' Open is replaced later in the same pass.
                 _zones(i).Status = ZoneStatus.Open
@@ -1783,7 +1783,7 @@ Public Class SimulatorSvc
             Next
             If elapsedTime2 > 4000 Then
 
-                For i As Integer = 0 To 23
+                For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
 
                     _zones(i).Status = ZoneStatus.Close
 
@@ -1793,7 +1793,7 @@ Public Class SimulatorSvc
                 IsCalibrating = False
                 elapsedTime2 = 0
             Else
-                For i As Integer = 0 To 23
+                For i As Integer = 0 To SYSTEM_MAX_ZONES_MINUS_ONE
 
                     _zones(i).Status = ZoneStatus.Transition
 
