@@ -1435,18 +1435,18 @@ Public Class SimulatorSvc
                     Commands(cnt).value = Trim(str.Substring(0, i))
 
                     If Commands(cnt).Name.Contains("..") = True Then
-                        Dim tmp As String
-                        tmp = Trim(Commands(cnt).Name.Substring(0, Commands(cnt).Name.IndexOf(".")))
-                        Dim A As String = tmp.Substring(0, 1)
-                        Dim B As Integer = CType(tmp.Substring(1), Integer)
-                        Dim C As Integer = CType(Commands(cnt).Name.Substring(Commands(cnt).Name.IndexOf("..") + 2), Integer)
-                        Commands(cnt).Name = A & B
+                        Dim rangeStart As String
+                        rangeStart = Trim(Commands(cnt).Name.Substring(0, Commands(cnt).Name.IndexOf(".")))
+                        Dim prefix As String = rangeStart.Substring(0, 1)
+                        Dim first As Integer = CType(rangeStart.Substring(1), Integer)
+                        Dim last As Integer = CType(Commands(cnt).Name.Substring(Commands(cnt).Name.IndexOf("..") + 2), Integer)
+                        Commands(cnt).Name = prefix & first
                         ' Each expanded name copies the value of the entry before it, which is
                         ' the range's own value.
-                        For j As Integer = B + 1 To C
+                        For j As Integer = first + 1 To last
                             cnt = Commands.Length
                             ReDim Preserve Commands(cnt)
-                            Commands(cnt).Name = A & j
+                            Commands(cnt).Name = prefix & j
                             Commands(cnt).value = Commands(cnt - 1).value
                         Next
                     End If
